@@ -77,6 +77,114 @@ Partial Public Class SGrid
     Private m_MouseCellAddress As Point
     Private m_CtlPaintRequired As Boolean
     Private m_MsgQueue As Queue(Of Integer)
+    ''' <summary>
+    ''' The grid starts in normal (unbound) data mode with virtual mode on, the root style "Normal"
+    ''' and the styles derived from it that the painting code reads.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+        m_Cache = New LRUCache
+        m_SelBookmarks = New SGBookmarksCollection
+        m_MsgQueue = New Queue(Of Integer)
+        m_Styles = New SGridStyles
+        m_Styles.Add("Normal")
+        m_Styles.Add("EvenRow", "Normal").BackColor = Color.FromArgb(238, 243, 250)
+        m_FilterBarStyle = m_Styles.Add("FilterBar", "Normal")
+        m_FilterBarStyle.BackColor = Color.FromArgb(255, 255, 225)
+        m_Styles.Add("Heading", "Normal").BackColor = SystemColors.Control
+        m_Styles.Add("NoText", "Normal").BackColor = BackgroundColor
+        m_Styles.Add("NormalDark", "Normal").BackColor = BackgroundColor
+        c_Color_Selected = SystemColors.HighlightText
+        c_Color_SelectedB = SystemColors.Highlight
+        c_Color_HdrSelectedB = Color.LightSteelBlue
+        DefaultCellStyle.SelectionForeColor = c_Color_Selected
+        DefaultCellStyle.SelectionBackColor = c_Color_SelectedB
+        m_DataMode = SGridDataModeConstants.DataModeNormal
+        m_LastUserAddedRow = -1
+        m_FirstDisplayedRowIndex = -1
+        VirtualMode = True
+    End Sub
+#Region "Edit state"
+    ' Mono's DataGridView keeps no dirty state for the current cell (its NotifyCurrentCellDirty only
+    ' repaints, and nothing resets EditingControlValueChanged), in virtual mode calls a row dirty
+    ' only when a RowDirtyStateNeeded handler says so, and raises CellValidating and CellValidated
+    ' from CommitEdit. The grid keeps these states as .NET's DataGridView does.
+    Private m_RowDirty As Boolean
+
+    ''' <summary>
+    ''' A cell in edit is dirty once its editor reports a change.
+    ''' </summary>
+    <Browsable(False)>
+    Public Shadows ReadOnly Property IsCurrentCellDirty() As Boolean
+        Get
+            Dim ec As IDataGridViewEditingControl = TryCast(EditingControl, IDataGridViewEditingControl)
+            Return MyBase.IsCurrentCellDirty OrElse (IsCurrentCellInEditMode AndAlso ec IsNot Nothing AndAlso ec.EditingControlValueChanged)
+        End Get
+    End Property
+
+    Public Overrides Sub NotifyCurrentCellDirty(ByVal dirty As Boolean)
+        Dim ec As IDataGridViewEditingControl = TryCast(EditingControl, IDataGridViewEditingControl)
+        If ec IsNot Nothing Then ec.EditingControlValueChanged = dirty
+        MyBase.NotifyCurrentCellDirty(dirty)
+    End Sub
+
+    ''' <summary>
+    ''' A value committed in the current row leaves the cell clean and the row changed until the
+    ''' row is validated.
+    ''' </summary>
+    Protected Overrides Sub OnCellValuePushed(ByVal e As DataGridViewCellValueEventArgs)
+        MyBase.OnCellValuePushed(e)
+        If e.RowIndex = CurrentCellAddress.Y Then
+            m_RowDirty = True
+            NotifyCurrentCellDirty(False)
+        End If
+    End Sub
+
+    Protected Overrides Sub OnRowDirtyStateNeeded(ByVal e As QuestionEventArgs)
+        e.Response = e.Response OrElse m_RowDirty OrElse IsCurrentCellDirty
+        MyBase.OnRowDirtyStateNeeded(e)
+    End Sub
+
+    ''' <summary>
+    ''' The grid calls this after it has raised the validation events itself.
+    ''' </summary>
+    Public Shadows Function CommitEdit(ByVal context As DataGridViewDataErrorContexts) As Boolean
+        Dim skip As Boolean = m_SkipCellValidating
+        Dim raise As Boolean = m_RaiseColAfterUpdate
+        m_SkipCellValidating = True
+        m_RaiseColAfterUpdate = False
+        Try
+            Return MyBase.CommitEdit(context)
+        Finally
+            m_SkipCellValidating = skip
+            m_RaiseColAfterUpdate = raise
+        End Try
+    End Function
+
+    Friend Shared ReadOnly s_OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
+    ''' <summary>
+    ''' Mono asks the editing control about every key as if the grid wanted none, so the editor
+    ''' would keep Tab, Enter and the arrows. The keys the grid handles are asked about here as
+    ''' .NET's DataGridView asks, and the grid processes those the editor leaves to it.
+    ''' </summary>
+    Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
+        Const WM_KEYDOWN As Integer = &H100
+        Const WM_SYSKEYDOWN As Integer = &H104
+        If s_OnMono AndAlso (m.Msg = WM_KEYDOWN OrElse m.Msg = WM_SYSKEYDOWN) AndAlso IsCurrentCellInEditMode AndAlso m_Editor IsNot Nothing AndAlso m_Editor Is EditingControl Then
+            Dim ke As New KeyEventArgs(CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+            Select Case ke.KeyCode
+                Case Keys.Tab, Keys.Up, Keys.Down, Keys.PageDown, Keys.PageUp, Keys.Left, Keys.Right, Keys.F2, Keys.Home,
+                     Keys.End, Keys.Enter, Keys.Delete, Keys.Escape, Keys.NumPad0, Keys.A, Keys.D0, Keys.C, Keys.Insert, Keys.Space
+                    If m_Editor.EditingControlWantsInputKey(ke.KeyData, True) Then Return False
+                    If m.Msg = WM_KEYDOWN AndAlso ProcessDataGridViewKey(ke) Then Return True
+            End Select
+        End If
+        Return MyBase.ProcessKeyPreview(m)
+    End Function
+#End Region
+
     Public Property CellTipsDelay() As Integer
         Get
             Return GridToolTip.InitialDelay
@@ -896,7 +1004,7 @@ Partial Public Class SGrid
                     Return True
                 End If
                 step1 = 162
-                MyBase.OnValidated(EventArgs.Empty)
+                Me.OnRowValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
                 step1 = 163
             End If
             step1 = 164
@@ -1219,6 +1327,12 @@ Partial Public Class SGrid
     End Sub
     Protected Overrides Sub OnRowLeave(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
         If g_AccentCurrentRow Then InvalidateRow(e.RowIndex)
+        ' Mono raises no row validation when the current row changes; .NET does, after the cell's.
+        If s_OnMono Then
+            Dim rve As New DataGridViewCellCancelEventArgs(e.ColumnIndex, e.RowIndex)
+            OnRowValidating(rve)
+            If Not rve.Cancel Then OnRowValidated(e)
+        End If
         MyBase.OnRowLeave(e)
     End Sub
     ' Changes brush to the color used for row header cell of self-linked row
@@ -1366,6 +1480,7 @@ Partial Public Class SGrid
         End If
     End Sub
     Protected Overrides Sub OnRowValidated(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+        m_RowDirty = False
         If e.RowIndex = m_LastNewRowNeeded Then
             ' add new row has been posted to the table by Virtual add new management
             m_LastUserAddedRow = -1
@@ -1421,7 +1536,7 @@ Partial Public Class SGrid
             If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = False
             ' The headers of the old and new column are repainted so the current-column highlight
             ' follows.
-            If nccol <> current Then
+            If nccol <> current AndAlso Not m_Disposing Then
                 If current >= 0 Then InvalidateCell(current, -1)
                 If nccol >= 0 Then InvalidateCell(nccol, -1)
             End If
@@ -1826,8 +1941,9 @@ Partial Public Class SGrid
                     CancelEdit()
                     MyBase.OnCellValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
                     row = CurrentCellAddress.Y
+                    m_RowDirty = False
                     If row >= 0 Then
-                        m_Cache.Clear(row)
+                        m_Cache.Clear(DBRowNum(row))
                         Me.InvalidateRow(row)
                         Me.RefreshEdit()
                     End If
@@ -2319,7 +2435,7 @@ Partial Public Class SGrid
         End If
         If RowNum < 0 Then Return
         If m_DataMode = SGridDataModeConstants.DataModeNormal Then
-            m_Cache.ClearStyles(RowNum)
+            m_Cache.ClearStyles(DBRowNum(RowNum))
         ElseIf m_Array IsNot Nothing Then
             m_Array.ClearStyles()
         End If
@@ -2363,7 +2479,7 @@ Partial Public Class SGrid
             RowNum = GridRowNum(RowNum)
         End If
         If RowNum > -1 Then
-            m_Cache.Clear(RowNum)
+            m_Cache.Clear(DBRowNum(RowNum))
             InvalidateRow(RowNum)
         End If
     End Sub
@@ -3132,6 +3248,10 @@ Partial Public Class SGrid
             sge = DirectCast(e.Control, SGridEditor)
             m_Editor = sge
             m_Editor.ContextMenuStrip = Me.ContextMenuStrip
+            ' Mono shows the editing control only after this event, too late for Select, and
+            ' leaves the reused editor's change flag as the last edit left it.
+            m_Editor.EditingControlValueChanged = False
+            m_Editor.Visible = True
             If m_Editor.Focused = False Then m_Editor.Select()
         End If
     End Sub
@@ -3171,6 +3291,7 @@ Partial Public Class SGrid
     End Sub
     Private Sub SGrid_NewRowNeeded(sender As Object, e As DataGridViewRowEventArgs) Handles Me.NewRowNeeded
         Dim rea As New SGRowEventArgs(e, Nothing)
+        RaiseEvent BeforeInsert(Me, EventArgs.Empty)
         RaiseEvent UnboundAddData(Me, rea)
     End Sub
     Private Sub SGrid_RowDividerHeightChanged(sender As Object, e As DataGridViewRowEventArgs)

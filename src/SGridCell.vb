@@ -349,6 +349,16 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
 #End Region
 #Region "Style Handling"
 
+    ''' <summary>
+    ''' Like SGridColumn, a cell gets its own style, based on the grid's "Normal" style, when it
+    ''' joins an SGrid, and drops it when it leaves.
+    ''' </summary>
+    Protected Overrides Sub OnDataGridViewChanged()
+        MyBase.OnDataGridViewChanged()
+        Dim grid As SGrid = TryCast(DataGridView, SGrid)
+        m_Style = If(grid Is Nothing, Nothing, New SGridStyle(grid.Styles, "Normal", True))
+    End Sub
+
     Private Sub m_Style_AttributeChanged(sender As Object, e As StyleChangeEventArgs) Handles m_Style.AttributeChanged
         Dim Bold As FontStyle
         ' The current font style is taken first, from the cell's own style if it has one,
@@ -477,7 +487,9 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
         'this seems to keep repetitive if the control is added to some other row that has never been entered...
         'bizarre to trace the problem down... The question is when "else if null" (below the behavior changes and then flutters..)
         'likely the differing behaviors below are one trigger for reentering InitializeEditingControl
-        MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+        ' Mono's DataGridViewTextBoxCell puts a text box of its own in place of the grid's editing
+        ' control here (and disposes the SGridEditor), so its base is called only on .NET.
+        If Not SGrid.s_OnMono Then MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
 
         Me.DataGridView.EditingControl.ResumeLayout()
 

@@ -1,5 +1,4 @@
 Option Compare Text
-Imports System.Windows.Forms
 
 Public Class SGridDropDown
     Private WithEvents m_Cache As LRUCache

@@ -1712,6 +1712,43 @@ Partial Public Class SGridEditor
 
     End Sub
 
+    ''' <summary>
+    ''' Places the button at the right edge, sized to the editor's height within the designer's
+    ''' limits, the check glyph where SGrid_CellPainting paints it in the cell (offset 3, centred
+    ''' vertically, on the side of the text alignment), and the text box in the space left.
+    ''' </summary>
+    Private Sub SGridEditor_Layout(ByVal sender As Object, ByVal e As LayoutEventArgs)
+        Const ofs As Integer = 3
+        Dim txLeft As Integer = 0
+        Dim txRight As Integer = ClientSize.Width
+        If btnBtn.Visible Then
+            Dim h As Integer = Math.Max(btnMinimumSize.Height, Math.Min(btnMaximumSize.Height, ClientSize.Height))
+            Dim w As Integer = Math.Max(btnMinimumSize.Width, Math.Min(btnMaximumSize.Width, h))
+            btnBtn.Bounds = New Rectangle(ClientSize.Width - w, (ClientSize.Height - h) \ 2, w, h)
+            txRight = btnBtn.Left
+        End If
+        m_ChkCanPaint = m_CheckBox
+        If m_CheckBox Then
+            Using g As Graphics = CreateGraphics()
+                m_ChkSize = CheckBoxRenderer.GetGlyphSize(g, m_ChkState)
+            End Using
+            Dim y As Integer = Math.Max(0, CInt((ClientSize.Height - m_ChkSize.Height - 1) / 2))
+            Select Case txTxt.TextAlign
+                Case HorizontalAlignment.Right
+                    m_ChkLocation = New Point(txRight - m_ChkSize.Width - ofs, y)
+                    txRight = m_ChkLocation.X - ofs
+                Case HorizontalAlignment.Center
+                    m_ChkLocation = New Point(CInt((txRight - 1 - m_ChkSize.Width) / 2), y)
+                    txRight = m_ChkLocation.X
+                Case Else
+                    m_ChkLocation = New Point(ofs, y)
+                    txLeft = m_ChkLocation.X + m_ChkSize.Width + ofs
+            End Select
+        End If
+        txTxt.Bounds = New Rectangle(txLeft, 0, Math.Max(0, txRight - txLeft), ClientSize.Height)
+        Invalidate()
+    End Sub
+
     Private Sub m_DropDown_DD_GetBookmark(ByVal sender As Object, ByVal e As SGBookmarkEventArgs) Handles m_DropDown.DD_GetBookmark
 
     End Sub
@@ -2131,7 +2168,7 @@ Partial Public Class SGridEditor
         Return txTxt.Text
     End Function
 
-    Public Sub InitializeEditingControl() Implements System.Windows.Forms.IDataGridViewEditingControl.InitializeEditingControl
+    Public Sub InitializeEditingControl()
         m_BeforeColEditRaised = False
         m_LockedByBeforeColEdit = False
         m_RaiseChangedEvent = True
