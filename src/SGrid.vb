@@ -110,7 +110,15 @@ Partial Public Class SGrid
     ' repaints, and nothing resets EditingControlValueChanged), in virtual mode calls a row dirty
     ' only when a RowDirtyStateNeeded handler says so, and raises CellValidating and CellValidated
     ' from CommitEdit. The grid keeps these states as .NET's DataGridView does.
-    Private m_RowDirty As Boolean
+    ''' <summary>
+    ''' The grid row with a committed change that is not yet validated, or -1.
+    ''' </summary>
+    Private m_DirtyRow As Integer = -1
+    ''' <summary>
+    ''' Set while Mono, having committed an edit on the placeholder row, adds the next placeholder
+    ''' and passes through it: no move of the user's.
+    ''' </summary>
+    Private m_MonoPlaceholderMove As Boolean
 
     ''' <summary>
     ''' A cell in edit is dirty once its editor reports a change.
@@ -130,19 +138,19 @@ Partial Public Class SGrid
     End Sub
 
     ''' <summary>
-    ''' A value committed in the current row leaves the cell clean and the row changed until the
-    ''' row is validated.
+    ''' A changed value committed in the current row leaves the cell clean and the row changed
+    ''' until the row is validated.
     ''' </summary>
     Protected Overrides Sub OnCellValuePushed(ByVal e As DataGridViewCellValueEventArgs)
         MyBase.OnCellValuePushed(e)
-        If e.RowIndex = CurrentCellAddress.Y Then
-            m_RowDirty = True
+        If e.RowIndex = CurrentCellAddress.Y AndAlso IsCurrentCellDirty Then
+            m_DirtyRow = e.RowIndex
             NotifyCurrentCellDirty(False)
         End If
     End Sub
 
     Protected Overrides Sub OnRowDirtyStateNeeded(ByVal e As QuestionEventArgs)
-        e.Response = e.Response OrElse m_RowDirty OrElse IsCurrentCellDirty
+        e.Response = e.Response OrElse m_DirtyRow = CurrentCellAddress.Y OrElse IsCurrentCellDirty
         MyBase.OnRowDirtyStateNeeded(e)
     End Sub
 
@@ -183,6 +191,48 @@ Partial Public Class SGrid
         End If
         Return MyBase.ProcessKeyPreview(m)
     End Function
+
+    Private m_CellMouseDownRaised As Boolean
+
+    Private Sub SGrid_CellMouseDown(ByVal sender As Object, ByVal e As DataGridViewCellMouseEventArgs) Handles Me.CellMouseDown
+        m_CellMouseDownRaised = True
+    End Sub
+
+    ''' <summary>
+    ''' Mono raises CellMouseDown for data cells only, where .NET raises it for the row headers and
+    ''' the top-left corner too, which is where the bookmark selection starts. The base grid then
+    ''' handles the press only when OnCellMouseDown passes it on.
+    ''' </summary>
+    Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        Dim ht As HitTestInfo = HitTest(e.X, e.Y)
+        If s_OnMono AndAlso (ht.Type = DataGridViewHitTestType.RowHeader OrElse ht.Type = DataGridViewHitTestType.TopLeftHeader) Then
+            Dim r As Rectangle = GetCellDisplayRectangle(ht.ColumnIndex, ht.RowIndex, False)
+            m_CellMouseDownRaised = False
+            OnCellMouseDown(New DataGridViewCellMouseEventArgs(ht.ColumnIndex, ht.RowIndex, e.X - r.X, e.Y - r.Y, e))
+            If Not m_CellMouseDownRaised Then Return
+        End If
+        MyBase.OnMouseDown(e)
+    End Sub
+
+    ''' <summary>
+    ''' Mono only stores what is set here and never works out the cell shown at the top left: the
+    ''' first visible frozen column and row, else the first scrolling ones.
+    ''' </summary>
+    <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
+    Public Shadows Property FirstDisplayedCell() As DataGridViewCell
+        Get
+            If MyBase.FirstDisplayedCell IsNot Nothing OrElse Not s_OnMono Then Return MyBase.FirstDisplayedCell
+            Dim col As DataGridViewColumn = Columns.GetFirstColumn(DataGridViewElementStates.Visible Or DataGridViewElementStates.Frozen)
+            Dim c As Integer = If(col Is Nothing, FirstDisplayedScrollingColumnIndex, col.Index)
+            Dim r As Integer = Rows.GetFirstRow(DataGridViewElementStates.Visible Or DataGridViewElementStates.Frozen)
+            If r < 0 Then r = FirstDisplayedScrollingRowIndex
+            If c < 0 OrElse r < 0 Then Return Nothing
+            Return Me.Item(c, r)
+        End Get
+        Set(ByVal value As DataGridViewCell)
+            MyBase.FirstDisplayedCell = value
+        End Set
+    End Property
 #End Region
 
     Public Property CellTipsDelay() As Integer
@@ -264,6 +314,7 @@ Partial Public Class SGrid
     End Sub
     Protected Overrides Sub OnCellEndEdit(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
         MyBase.OnCellEndEdit(e)
+        m_MonoPlaceholderMove = s_OnMono AndAlso e.RowIndex = NewRowIndex
 
     End Sub
 
@@ -1328,7 +1379,7 @@ Partial Public Class SGrid
     Protected Overrides Sub OnRowLeave(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
         If g_AccentCurrentRow Then InvalidateRow(e.RowIndex)
         ' Mono raises no row validation when the current row changes; .NET does, after the cell's.
-        If s_OnMono Then
+        If s_OnMono AndAlso Not m_MonoPlaceholderMove Then
             Dim rve As New DataGridViewCellCancelEventArgs(e.ColumnIndex, e.RowIndex)
             OnRowValidating(rve)
             If Not rve.Cancel Then OnRowValidated(e)
@@ -1468,9 +1519,16 @@ Partial Public Class SGrid
         MyBase.OnRowsAdded(e)
     End Sub
     Protected Overrides Sub OnUserAddedRow(ByVal e As System.Windows.Forms.DataGridViewRowEventArgs)
+        ' Mono raises no NewRowNeeded; it raises this when the user moves onto the placeholder,
+        ' which is when .NET raises NewRowNeeded in virtual mode (and, with EditOnEnter, begins the
+        ' edit, which Mono skips on this row).
+        Dim userMove As Boolean = s_OnMono AndAlso Not m_MonoPlaceholderMove
+        m_MonoPlaceholderMove = False
+        If userMove Then OnNewRowNeeded(e)
         MyBase.OnUserAddedRow(e)
         ' A row the user started adding; reset to -1 when it is removed again or validated.
         m_LastUserAddedRow = e.Row.Index
+        If userMove AndAlso EditMode = DataGridViewEditMode.EditOnEnter Then BeginEdit(True)
     End Sub
     Protected Overrides Sub OnRowsRemoved(ByVal e As System.Windows.Forms.DataGridViewRowsRemovedEventArgs)
         MyBase.OnRowsRemoved(e)
@@ -1480,7 +1538,7 @@ Partial Public Class SGrid
         End If
     End Sub
     Protected Overrides Sub OnRowValidated(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
-        m_RowDirty = False
+        If e.RowIndex = m_DirtyRow Then m_DirtyRow = -1
         If e.RowIndex = m_LastNewRowNeeded Then
             ' add new row has been posted to the table by Virtual add new management
             m_LastUserAddedRow = -1
@@ -1941,7 +1999,7 @@ Partial Public Class SGrid
                     CancelEdit()
                     MyBase.OnCellValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
                     row = CurrentCellAddress.Y
-                    m_RowDirty = False
+                    m_DirtyRow = -1
                     If row >= 0 Then
                         m_Cache.Clear(DBRowNum(row))
                         Me.InvalidateRow(row)
@@ -2715,8 +2773,7 @@ Partial Public Class SGrid
     End Function
     ''' <summary>
     ''' Calls the base grid's non-public ScrollIntoView(column, row, Boolean) for the current cell,
-    ''' then makes its column fully visible. Returns False with no current cell, when the method is
-    ''' not found, or on any exception.
+    ''' then makes its column fully visible. Returns False with no current cell or on any exception.
     ''' </summary>
     Public Function ScrollIntoView() As Boolean
         Dim mi As MethodInfo
@@ -2727,8 +2784,15 @@ Partial Public Class SGrid
             If Not (RowCount > 0 AndAlso CurrentCellAddress.X >= 0 AndAlso CurrentCellAddress.Y >= 0) Then Return False
             mi = Me.GetType().BaseType.GetMethod("ScrollIntoView", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.InvokeMethod)
             step1 = 3
-            If mi Is Nothing Then Return False
-            res = CBool(mi.Invoke(Me, New Object() {CurrentCellAddress.X, CurrentCellAddress.Y, False}))
+            If mi IsNot Nothing Then
+                res = CBool(mi.Invoke(Me, New Object() {CurrentCellAddress.X, CurrentCellAddress.Y, False}))
+            Else
+                ' Mono's DataGridView has no such method; the row is brought in through the public
+                ' scroll position.
+                Dim first As Integer = FirstDisplayedScrollingRowIndex
+                If CurrentCellAddress.Y < first OrElse CurrentCellAddress.Y >= first + DisplayedRowCount(False) Then FirstDisplayedScrollingRowIndex = CurrentCellAddress.Y
+                res = True
+            End If
             step1 = 4
             If res Then
                 step1 = 5

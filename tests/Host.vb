@@ -45,11 +45,13 @@ Public Class GridHost
         AddHandler Grid.BeforeRowColChange, Sub(s, e) Log.Add("BeforeRowColChange")
         AddHandler Grid.RowColChange, Sub(s, e) Log.Add("RowColChange")
         AddHandler Grid.SelChange, Sub(s, e) Log.Add("SelChange")
+        Grid.AllowUserToAddRows = False
+        Grid.MarqueeStyle = MarqueeStyleConstants.dbgFloatingEditor
         Form.Controls.Add(Grid)
         Form.Show()
-        Grid.ReBind()
         Xdo("mousemove 350 300")
         Grid.Focus()
+        Grid.ReBind()
         Pump()
     End Sub
 
@@ -77,6 +79,20 @@ Public Class GridHost
         Grid.CurrentCell = Grid.Item(col, row)
         Pump()
     End Sub
+
+    ''' <summary>The style a cell is painted with, as OwnerDrawCell sees it.</summary>
+    Public Function PaintedStyle(col As Integer, row As Integer) As DataGridViewCellStyle
+        Dim style As DataGridViewCellStyle = Nothing
+        Dim seen As EventHandler(Of DataGridViewCellPaintingEventArgs) =
+            Sub(s, e)
+                If e.ColumnIndex = col AndAlso e.RowIndex = row Then style = e.CellStyle.Clone()
+            End Sub
+        AddHandler Grid.OwnerDrawCell, seen
+        Grid.InvalidateCell(col, row)
+        Pump()
+        RemoveHandler Grid.OwnerDrawCell, seen
+        Return style
+    End Function
 
     Public Function CellCenter(col As Integer, row As Integer) As Point
         Dim r As Rectangle = Grid.GetCellDisplayRectangle(col, row, False)
@@ -119,9 +135,9 @@ Public Class GridHost
     End Sub
 
     Public Shared Sub ClickScreen(p As Point, Optional modifiers As String = "", Optional button As Integer = 1, Optional repeat As Integer = 1)
-        Dim down As String = If(modifiers = "", "", "keydown " & modifiers & " ")
-        Dim up As String = If(modifiers = "", "", " keyup " & modifiers)
-        Xdo("mousemove " & p.X & " " & p.Y & " " & down & "click --repeat " & repeat & " " & button & up)
+        If modifiers <> "" Then Xdo("keydown " & modifiers)
+        Xdo("mousemove " & p.X & " " & p.Y & " click --repeat " & repeat & " " & button)
+        If modifiers <> "" Then Xdo("keyup " & modifiers)
         Pump(150)
     End Sub
 

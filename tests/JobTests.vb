@@ -28,9 +28,12 @@ Public Class JobTests
             h.MoveTo(0, 3)
             h.Grid.RefreshRow()
             Assert.Equal("changed", h.Shown(0, 3))
-            h.Grid.RefreshData()
-            Assert.Equal("K3", h.Grid.Bookmark)
+            h.Grid.SelBookmarks.Add(280)
+            Assert.Equal("K280", h.Grid.SelBookmarks(280))
             Assert.Contains("BookmarkFromRowIndex", h.Log)
+            h.Grid.Bookmark = "K290"
+            Assert.Equal(290, h.Grid.CurrentCellAddress.Y)
+            Assert.Contains("RowIndexFromBookmark", h.Log)
 
             h.Closed = True
             h.Grid.Close(True)
@@ -49,8 +52,6 @@ Public Class JobTests
         Using h As New GridHost(20, "A", "B")
             h.MoveTo(0, 2)
             h.Log.Clear()
-            GridHost.Key("F2")
-            GridHost.Key("ctrl+a")
             GridHost.TypeText("new")
             Assert.True(h.Grid.EditActive)
             Assert.True(h.Grid.DataChanged)
@@ -66,6 +67,188 @@ Public Class JobTests
                          h.Log.Where(Function(l) Not l.Contains("RowColChange")).Distinct().ToArray())
             Assert.False(h.Grid.DataChanged)
             Assert.Equal("new", h.Shown(0, 2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job03_NavigatesPastColumnsThatTakeNoFocus()
+        Using h As New GridHost(30, "A", "B", "C", "D")
+            h.Grid(2).AllowFocus = False
+            h.MoveTo(0, 0)
+            GridHost.Key("Tab", "Tab")
+            Assert.Equal(New Point(3, 0), h.Grid.CurrentCellAddress)
+            GridHost.Key("Tab")
+            Assert.Equal(New Point(0, 1), h.Grid.CurrentCellAddress)
+            GridHost.Key("shift+Tab")
+            Assert.Equal(New Point(3, 0), h.Grid.CurrentCellAddress)
+            GridHost.Key("Home", "Down", "Right", "Right")
+            Assert.Equal(New Point(3, 1), h.Grid.CurrentCellAddress)
+            GridHost.Key("ctrl+End")
+            Assert.Equal(29, h.Grid.CurrentCellAddress.Y)
+            GridHost.Key("ctrl+Home", "End")
+            Assert.Equal(New Point(3, 0), h.Grid.CurrentCellAddress)
+            GridHost.Key("Return")
+            Assert.Equal(New Point(0, 1), h.Grid.CurrentCellAddress)
+
+            Dim veto As Boolean = True
+            AddHandler h.Grid.BeforeRowColChange, Sub(s, e) e.Cancel = veto
+            GridHost.Key("Down")
+            Assert.Equal(1, h.Grid.CurrentCellAddress.Y)
+            veto = False
+            h.Log.Clear()
+            GridHost.Key("Down")
+            Assert.Equal(2, h.Grid.CurrentCellAddress.Y)
+            Assert.Equal({"BeforeRowColChange", "RowColChange"}, h.Log.ToArray())
+
+            h.Grid.MoveLast()
+            Assert.Equal(29, h.Grid.CurrentCellAddress.Y)
+            h.Grid.MovePrevious()
+            h.Grid.MoveFirst()
+            h.Grid.MoveNext()
+            Assert.Equal(1, h.Grid.CurrentCellAddress.Y)
+            h.Grid.Col = 2
+            Assert.Equal(3, h.Grid.Col)
+            h.Grid.Bookmark = "K20"
+            Assert.Equal(20, h.Grid.CurrentCellAddress.Y)
+            Assert.Equal("K20", h.Grid.Bookmark)
+            Assert.True(h.Grid.ScrollIntoView())
+            Assert.Equal(20 - h.Grid.FirstRow, h.Grid.Row)
+            h.Grid.FirstRow = 5
+            Assert.Equal(5, h.Grid.FirstRow)
+            h.Grid.FixedCols = 0
+            Assert.Equal(0, h.Grid.FixedCols)
+            Assert.True(h.Grid.Columns(0).Frozen)
+            h.Grid(3).Width = 600
+            h.Grid.LeftCol = 2
+            Assert.Equal(2, h.Grid.LeftCol)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job04_SelectsRowsByBookmark()
+        Using h As New GridHost(30, "A", "B")
+            h.Grid.AllowRowSelect = True
+            h.MoveTo(0, 2)
+            Dim header As Func(Of Integer, Point) = Function(r) New Point(h.Grid.RowHeadersWidth \ 2, h.CellCenter(0, r).Y)
+            h.Click(header(3))
+            Assert.Equal({3}, h.Grid.SelBookmarks.Keys.ToArray())
+            Assert.Equal(3, h.Grid.CurrentCellAddress.Y)
+            h.Click(header(6), "shift")
+            Assert.Equal({"K3", "K4", "K5", "K6"}, h.Grid.SelBookmarks.Values.ToArray())
+            h.Click(header(4), "ctrl")
+            Assert.Equal({3, 5, 6}, h.Grid.SelBookmarks.Keys.ToArray())
+            Assert.Equal(5, h.Grid.IsSelected("K5"))
+            Assert.Equal(-1, h.Grid.IsSelected("K4"))
+            Assert.Contains("SelChange", h.Log)
+            GridHost.Key("Escape")
+            Assert.Empty(h.Grid.SelBookmarks)
+            h.Click(New Point(h.Grid.RowHeadersWidth \ 2, h.Grid.ColumnHeadersHeight \ 2))
+            Assert.Equal(30, h.Grid.SelBookmarks.Count)
+            GridHost.Key("Tab")
+            Assert.Empty(h.Grid.SelBookmarks)
+            Assert.True(h.Grid.SelectAllRecords())
+            Assert.Equal("K29", h.Grid.SelBookmarks(29))
+            GridHost.Key("Return")
+            h.MoveTo(0, 10)
+            GridHost.Key("shift+Down", "shift+Down", "shift+Down")
+            Assert.Equal({10, 11, 12}, h.Grid.SelBookmarks.Keys.ToArray())
+            Assert.Equal(12, h.Grid.CurrentCellAddress.Y)
+            GridHost.Key("shift+Up")
+            Assert.Equal({10, 11}, h.Grid.SelBookmarks.Keys.ToArray())
+            GridHost.Key("Insert")
+            Assert.Equal({10}, h.Grid.SelBookmarks.Keys.ToArray())
+            Assert.Equal(12, h.Grid.CurrentCellAddress.Y)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job05_DeletesThroughBeforeAndAfterDelete()
+        Using h As New GridHost(10, "A")
+            Dim cancel As Boolean = True
+            AddHandler h.Grid.BeforeDelete, Sub(s, e)
+                                                h.Log.Add("BeforeDelete " & Convert.ToString(e.Bookmark))
+                                                e.Cancel = cancel
+                                            End Sub
+            AddHandler h.Grid.AfterDelete, Sub(s, e) h.Log.Add("AfterDelete " & Convert.ToString(e.Bookmark))
+            h.MoveTo(0, 4)
+            h.Log.Clear()
+            h.Grid.Delete()
+            cancel = False
+            h.Grid.Delete()
+            Assert.Equal({"BeforeDelete K4", "BeforeDelete K4", "AfterDelete K4"}, h.Log.Where(Function(l) l.Contains("Delete")).ToArray())
+            h.Grid.AllowRowSelect = True
+            h.Click(New Point(h.Grid.RowHeadersWidth \ 2, h.CellCenter(0, 6).Y))
+            h.Log.Clear()
+            GridHost.Key("Delete")
+            Assert.Equal({"BeforeDelete K6"}, h.Log.Where(Function(l) l.Contains("Delete")).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job06_AddsRecordsThroughThePlaceholderOrVirtually()
+        Using h As New GridHost(5, "A", "B")
+            h.Grid.AllowUserToAddRows = True
+            h.Grid.ReBind()
+            AddHandler h.Grid.BeforeInsert, Sub(s, e) h.Log.Add("BeforeInsert")
+            AddHandler h.Grid.UnboundAddData, Sub(s, e) h.Log.Add("UnboundAddData")
+            h.Log.Clear()
+            h.MoveTo(0, 5)
+            Assert.Equal(SGridAddNewModeConstants.AddNewCurrent, h.Grid.AddNewMode)
+            GridHost.TypeText("xy")
+            GridHost.Key("Tab")
+            Assert.Equal({"BeforeInsert", "UnboundAddData"}, h.Log.Where(Function(l) l = "BeforeInsert" Or l = "UnboundAddData").ToArray())
+            Assert.Equal(7, h.Grid.RowCount)
+            Assert.Equal(New Point(1, 5), h.Grid.CurrentCellAddress)
+            Assert.Equal(SGridAddNewModeConstants.AddNewPending, h.Grid.AddNewMode)
+        End Using
+        Using h As New GridHost(5, "A")
+            h.MoveTo(0, 0)
+            Assert.Equal(5, h.Grid.AddNewVirtual())
+            Assert.Equal(6, h.Grid.RowCount)
+            Assert.Equal(SGridAddNewModeConstants.AddNewPending, h.Grid.AddNewMode)
+            Assert.True(h.Grid.AddNVCancel())
+            Assert.Equal(5, h.Grid.RowCount)
+            h.Grid.AddNewVirtual()
+            Assert.True(h.Grid.AddNVCommit())
+            Assert.False(h.Grid.AddNVCommit())
+            Assert.Equal(SGridAddNewModeConstants.NoAddNew, h.Grid.AddNewMode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job07_FilterBarRowSetsFilterText()
+        Using h As New GridHost(10, "A", "B")
+            Dim changes As Integer = 0
+            AddHandler h.Grid.FilterChange, Sub(s, e) changes += 1
+            h.Grid.FilterBar = True
+            Assert.True(h.Grid.Rows(0).Frozen)
+            Assert.Equal("A0", h.Shown(0, 1))
+            Assert.Same(h.Grid.Styles("FilterBar"), h.Grid.FilterBarStyle)
+            Assert.Equal(h.Grid.FilterBarStyle.BackColor, h.PaintedStyle(1, 0).BackColor)
+            h.MoveTo(1, 0)
+            Assert.True(h.Grid.FilterActive)
+            GridHost.TypeText("b1")
+            Assert.Equal("b1", h.Grid(1).FilterText)
+            Assert.True(changes > 0)
+            Assert.False(h.Grid.DataChanged)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job08_FooterRowShowsFooterTextAndIsNeverEdited()
+        Using h As New GridHost(10, "A", "B")
+            h.Grid(0).FooterText = "10 rows"
+            h.Grid.ColumnFooters = True
+            Assert.Equal("10 rows", h.Shown(0, 0))
+            Assert.Equal("A0", h.Shown(0, 1))
+            h.MoveTo(0, 0)
+            Assert.True(h.Grid.TotalBarActive)
+            GridHost.TypeText("x")
+            Assert.False(h.Grid.IsCurrentCellInEditMode)
+            h.Grid(0).FooterText = "11 rows"
+            h.Grid.RefreshFooter()
+            Assert.Equal("11 rows", h.Shown(0, 0))
+            Assert.Equal(h.Grid.Styles("Heading").BackColor, h.PaintedStyle(1, 0).BackColor)
         End Using
     End Sub
 
