@@ -174,8 +174,8 @@ Partial Public Class SGrid
 
     ''' <summary>
     ''' Mono asks the editing control about every key as if the grid wanted none, so the editor
-    ''' would keep Tab, Enter and the arrows. The keys the grid handles are asked about here as
-    ''' .NET's DataGridView asks, and the grid processes those the editor leaves to it.
+    ''' would keep Tab, Enter and the arrows. The keys the grid moves or selects with are asked
+    ''' about here as .NET's DataGridView asks, and the grid processes those the editor leaves.
     ''' </summary>
     Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
         Const WM_KEYDOWN As Integer = &H100
@@ -184,7 +184,7 @@ Partial Public Class SGrid
             Dim ke As New KeyEventArgs(CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
             Select Case ke.KeyCode
                 Case Keys.Tab, Keys.Up, Keys.Down, Keys.PageDown, Keys.PageUp, Keys.Left, Keys.Right, Keys.F2, Keys.Home,
-                     Keys.End, Keys.Enter, Keys.Delete, Keys.Escape, Keys.NumPad0, Keys.A, Keys.D0, Keys.C, Keys.Insert, Keys.Space
+                     Keys.End, Keys.Enter, Keys.Delete, Keys.Escape, Keys.Insert
                     If m_Editor.EditingControlWantsInputKey(ke.KeyData, True) Then Return False
                     If m.Msg = WM_KEYDOWN AndAlso ProcessDataGridViewKey(ke) Then Return True
             End Select

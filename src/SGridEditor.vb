@@ -1750,7 +1750,8 @@ Partial Public Class SGridEditor
     End Sub
 
     Private Sub m_DropDown_DD_GetBookmark(ByVal sender As Object, ByVal e As SGBookmarkEventArgs) Handles m_DropDown.DD_GetBookmark
-
+        ' Only the list's row is known here; SGridDropDown.Bookmark maps it to the bookmark.
+        e.RowIndex = DD_RowIndex
     End Sub
 
     Private Sub m_DropDown_DD_GetRowCount(ByVal sender As Object, ByVal e As SGInternalDDCountEventArgs) Handles m_DropDown.DD_GetRowCount

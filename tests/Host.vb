@@ -80,17 +80,17 @@ Public Class GridHost
         Pump()
     End Sub
 
-    ''' <summary>The style a cell is painted with, as OwnerDrawCell sees it.</summary>
+    ''' <summary>The style a cell is painted with, once the grid has set it.</summary>
     Public Function PaintedStyle(col As Integer, row As Integer) As DataGridViewCellStyle
         Dim style As DataGridViewCellStyle = Nothing
-        Dim seen As EventHandler(Of DataGridViewCellPaintingEventArgs) =
+        Dim seen As DataGridViewCellPaintingEventHandler =
             Sub(s, e)
                 If e.ColumnIndex = col AndAlso e.RowIndex = row Then style = e.CellStyle.Clone()
             End Sub
-        AddHandler Grid.OwnerDrawCell, seen
+        AddHandler Grid.CellPainting, seen
         Grid.InvalidateCell(col, row)
         Pump()
-        RemoveHandler Grid.OwnerDrawCell, seen
+        RemoveHandler Grid.CellPainting, seen
         Return style
     End Function
 

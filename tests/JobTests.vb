@@ -252,4 +252,190 @@ Public Class JobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Job09_StylesReachThePaintedCells()
+        Using h As New GridHost(10, "A", "B", "C")
+            h.Grid.AlternatingRowStyle = True
+            Assert.Equal(h.Grid.Styles("EvenRow").BackColor, h.PaintedStyle(0, 2).BackColor)
+            Assert.Equal(h.Grid.Styles("Normal").BackColor, h.PaintedStyle(0, 3).BackColor)
+            h.Grid(1).Style.BackColor = Color.Pink
+            h.Grid.RefetchCol(1)
+            Assert.Equal(Color.Pink, h.PaintedStyle(1, 3).BackColor)
+            h.Grid(2).FetchStyle = True
+            Dim rowFetches As Integer = 0
+            AddHandler h.Grid.FetchRowStyle, Sub(s, e)
+                                                 If e.RowIndex = 4 Then rowFetches += 1 : e.CellStyle.Font_Bold = True
+                                             End Sub
+            AddHandler h.Grid.FetchCellStyle, Sub(s, e)
+                                                  If e.ColumnIndex = 2 AndAlso Convert.ToString(e.Bookmark) = "K5" Then e.CellStyle.ForeColor = Color.Red
+                                              End Sub
+            h.Grid.RefetchCol(2)
+            Assert.Equal(Color.Red, h.PaintedStyle(2, 5).ForeColor)
+            Assert.True(h.PaintedStyle(0, 4).Font.Bold)
+            h.PaintedStyle(0, 4)
+            Assert.Equal(1, rowFetches)
+            h.Grid.RefetchRow("K4")
+            h.PaintedStyle(0, 4)
+            Assert.Equal(2, rowFetches)
+            h.Grid(0).HeadBackColor = Color.Orange
+            Assert.Equal(Color.Orange, h.PaintedStyle(0, -1).BackColor)
+            h.Grid.BackgroundColor = Color.Gray
+            Assert.Equal(Color.Gray, h.Grid.Styles("NoText").BackColor)
+            Assert.Equal(h.Grid.BSelectedColor, h.Grid.DefaultCellStyle.SelectionBackColor)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job10_ValueItemsTranslateCompleteToggleAndDropDown()
+        Using h As New GridHost(5, "A", "B")
+            Dim status As SGridColumn = h.Grid(0)
+            status.ValueItems.Add("A0", "Active")
+            status.ValueItems.Add("I", "Inactive")
+            status.ValueItems.Add("P", "Pending")
+            status.ValueItems.Translate = True
+            h.Rows(3)("A") = "I"
+            Dim yesNo As SGridColumn = h.Grid(1)
+            yesNo.ValueItems.Add("B1", "Yes")
+            yesNo.ValueItems.Add("N", "No")
+            yesNo.ValueItems.Translate = True
+            AddHandler h.Grid.InitComboItems, Sub(s, e) h.Log.Add("InitComboItems")
+            AddHandler h.Grid.ComboClosed, Sub(s, e) h.Log.Add("ComboClosed")
+            h.Grid.ReBind()
+            Assert.Equal("Active", h.Shown(0, 0))
+            h.MoveTo(0, 2)
+            GridHost.TypeText("i")
+            Assert.Equal("Inactive", h.Grid.Text)
+            Assert.Equal("nactive", h.Grid.SelText)
+            GridHost.Key("Tab")
+            Assert.Equal("Inactive", h.Shown(0, 2))
+            h.MoveTo(1, 1)
+            GridHost.Key("space")
+            Assert.Equal("No", h.Grid.Text)
+            GridHost.Key("space")
+            Assert.Equal("Yes", h.Grid.Text)
+            h.MoveTo(0, 3)
+            GridHost.ClickScreen(h.Grid.PointToScreen(h.CellCenter(0, 3)), repeat:=2)
+            Assert.Equal("Pending", h.Grid.Text)
+            GridHost.Key("F4")
+            Assert.True(h.Grid.IsDropDownVisible)
+            Assert.Contains("InitComboItems", h.Log)
+            GridHost.Key("Up")
+            Assert.Equal("Inactive", h.Grid.Text)
+            GridHost.Key("Return")
+            Assert.False(h.Grid.IsDropDownVisible)
+            Assert.Contains("ComboClosed", h.Log)
+            Assert.Equal("Inactive", h.Shown(0, 3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job11_CheckBoxGlyphClickAndSpaceToggleAndCommit()
+        Using h As New GridHost(5, "A", "B", "C")
+            h.Grid(1).CheckBox = True
+            h.Grid(2).CheckBox = True
+            h.Grid(2).ValueItems.Add(True, "Yes")
+            h.Grid(2).ValueItems.Add(False, "No")
+            h.Grid(2).ValueItems.Translate = True
+            For r As Integer = 0 To 4
+                h.Rows(r)("B") = "0"
+                h.Rows(r)("C") = True
+            Next
+            h.Grid.ReBind()
+            h.MoveTo(1, 2)
+            Dim cell As Rectangle = h.Grid.GetCellDisplayRectangle(1, 2, False)
+            h.Click(New Point(cell.X + 9, cell.Y + cell.Height \ 2))
+            Assert.Equal("1", h.Shown(1, 2))
+            Assert.Contains("BeforeColUpdate 1", h.Log)
+            h.MoveTo(2, 3)
+            Assert.Equal("Yes", h.Grid.Text)
+            GridHost.Key("space")
+            Assert.Contains("BeforeColUpdate No", h.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job12_BoundDropDownOpensFindsMovesAndWrites()
+        Using h As New GridHost(5, "A", "City")
+            Dim cities As String() = {"Narva", "Parnu", "Tallinn", "Tartu", "Viljandi"}
+            Dim dd As New SGridDropDown With {.ValueField = "Id", .DataField = "Name"}
+            AddHandler dd.GetRowCount, Sub(s, e) e.RowCount = cities.Length
+            AddHandler dd.UnboundReadDataEx, Sub(s, e)
+                                                 Dim n As Integer = Math.Max(0, Math.Min(e.RowCount, cities.Length - e.FirstRow))
+                                                 ReDim e.Data(Math.Max(n, 1) - 1, 2)
+                                                 For r As Integer = 0 To n - 1
+                                                     e.Data(r, 0) = "C" & (e.FirstRow + r)
+                                                     e.Data(r, 1) = e.FirstRow + r
+                                                     e.Data(r, 2) = cities(e.FirstRow + r)
+                                                 Next
+                                                 e.RowCount = n
+                                             End Sub
+            AddHandler dd.UnboundFindData, Sub(s, e)
+                                               h.Log.Add("Find " & Convert.ToString(e.Value))
+                                               Dim i As Integer = Array.FindIndex(cities, Function(c) c.StartsWith(Convert.ToString(e.Value), StringComparison.OrdinalIgnoreCase))
+                                               If i >= 0 Then e.NewLocation = "C" & i : e.FoundValue = cities(i)
+                                           End Sub
+            AddHandler dd.RowIndexFromBookmark, Sub(s, e) e.RowIndex = CInt(Mid(CStr(e.Bookmark), 2))
+            AddHandler dd.DropDownOpen, Sub(s, e) h.Log.Add("DropDownOpen")
+            AddHandler dd.DropDownClose, Sub(s, e) h.Log.Add("DropDownClose")
+            h.Grid(1).DropDown = dd
+            h.Rows(1)("City") = "Tallinn"
+            h.Grid.ReBind()
+            h.MoveTo(1, 1)
+            GridHost.Key("F4")
+            Assert.True(h.Grid.IsDropDownVisible)
+            Assert.Contains("DropDownOpen", h.Log)
+            Assert.Contains("Find Tallinn", h.Log)
+            Assert.Equal(5, dd.ApproxCount)
+            Assert.Equal("Tallinn", dd.Text)
+            Assert.Equal(2, dd.Value)
+            Assert.Equal("C2", dd.Bookmark)
+            GridHost.Key("Down")
+            Assert.Equal("Tartu", h.Grid.Text)
+            Assert.Equal("C3", dd.Bookmark)
+            GridHost.Key("Return")
+            Assert.Contains("DropDownClose", h.Log)
+            Assert.Equal("Tartu", h.Shown(1, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job13_DropTreeOpensOnThePathAndWritesTheChosenNode()
+        Using h As New GridHost(5, "A", "Area")
+            h.Grid(1).DropTree = True
+            AddHandler h.Grid.TreeInit, Sub(s, e)
+                                            e.Nodes.Clear()
+                                            Dim europe As TreeNode = e.Nodes.Add("europe", "Europe")
+                                            europe.Nodes.Add("europe.north", "North")
+                                            europe.Nodes.Add("europe.south", "South")
+                                            e.Nodes.Add("asia", "Asia").Nodes.Add("asia.east", "East")
+                                        End Sub
+            AddHandler h.Grid.TreeAfterExpand, Sub(s, e) h.Log.Add("TreeAfterExpand " & e.Node.Text)
+            h.Rows(2)("Area") = "Europe.North"
+            h.Grid.ReBind()
+            h.MoveTo(1, 2)
+            GridHost.Key("F4")
+            Assert.Contains("TreeAfterExpand Europe", h.Log)
+            GridHost.Key("Down")
+            Assert.Equal("Europe.South", h.Grid.Text)
+            GridHost.Key("Down", "Right", "Down")
+            Assert.Equal("Asia.East", h.Grid.Text)
+            GridHost.Key("Return")
+            Assert.Equal("Asia.East", h.Shown(1, 2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job14_ButtonCellRaisesButtonClickWithTheBookmark()
+        Using h As New GridHost(5, "A", "B")
+            h.Grid(1).Button = True
+            Dim clicked As Object = Nothing
+            AddHandler h.Grid.ButtonClick, Sub(s, e) clicked = e.Bookmark
+            h.MoveTo(1, 3)
+            Dim cell As Rectangle = h.Grid.GetCellDisplayRectangle(1, 3, False)
+            h.Click(New Point(cell.Right - 6, cell.Y + cell.Height \ 2))
+            Assert.Equal("K3", clicked)
+            Assert.True(h.Grid.EditingControl.ContainsFocus)
+        End Using
+    End Sub
+
 End Class
