@@ -117,6 +117,42 @@ Public Class SGridEditorTextBox
 
 	End Sub
 	
+	''' <summary>
+	''' Mono's TextBox cuts and pastes for Ctrl+X, Shift+Delete, Ctrl+V and Shift+Insert by itself,
+	''' where the Windows edit control sends itself WM_CUT and WM_PASTE; they are sent here, so
+	''' WndProc asks the host first.
+	''' </summary>
+	Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
+		Dim clip As Integer = 0
+		Select Case keyData
+			Case Keys.Control Or Keys.X, Keys.Shift Or Keys.Delete
+				clip = WM_CUT
+			Case Keys.Control Or Keys.V, Keys.Shift Or Keys.Insert
+				clip = WM_PASTE
+		End Select
+		If SGrid.s_OnMono AndAlso clip <> 0 Then
+			SendMessage(Handle, clip, IntPtr.Zero, IntPtr.Zero)
+			Return True
+		End If
+		Return MyBase.ProcessCmdKey(msg, keyData)
+	End Function
+
+	''' <summary>
+	''' Mono's TextBox leaves WM_CUT, WM_CLEAR and WM_PASTE to the default window procedure, which
+	''' ignores them; the Windows edit control cuts, clears and pastes.
+	''' </summary>
+	Protected Overrides Sub DefWndProc(ByRef m As Message)
+		If SGrid.s_OnMono AndAlso m.Msg = WM_CUT Then
+			Cut()
+		ElseIf SGrid.s_OnMono AndAlso m.Msg = WM_CLEAR Then
+			SelectedText = ""
+		ElseIf SGrid.s_OnMono AndAlso m.Msg = WM_PASTE Then
+			Paste()
+		Else
+			MyBase.DefWndProc(m)
+		End If
+	End Sub
+
 	Protected Overrides Sub OnFontChanged(ByVal e As EventArgs)
 		MyBase.OnFontChanged(e)
 		'Have to set/read internal margins when font is changed

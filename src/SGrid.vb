@@ -192,24 +192,28 @@ Partial Public Class SGrid
         Return MyBase.ProcessKeyPreview(m)
     End Function
 
-    Private m_CellMouseDownRaised As Boolean
-
-    Private Sub SGrid_CellMouseDown(ByVal sender As Object, ByVal e As DataGridViewCellMouseEventArgs) Handles Me.CellMouseDown
-        m_CellMouseDownRaised = True
-    End Sub
-
     ''' <summary>
     ''' Mono raises CellMouseDown for data cells only, where .NET raises it for the row headers and
     ''' the top-left corner too, which is where the bookmark selection starts. The base grid then
-    ''' handles the press only when OnCellMouseDown passes it on.
+    ''' handles the press only when OnCellMouseDown passes it on. Mono also never asks for a cell's
+    ''' context menu; the right button asks for it here and shows it.
     ''' </summary>
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
         Dim ht As HitTestInfo = HitTest(e.X, e.Y)
+        If s_OnMono AndAlso e.Button = MouseButtons.Right AndAlso ht.Type = DataGridViewHitTestType.Cell Then
+            Dim cm As New DataGridViewCellContextMenuStripNeededEventArgs(ht.ColumnIndex, ht.RowIndex) With {.ContextMenuStrip = ContextMenuStrip}
+            OnCellContextMenuStripNeeded(cm)
+            If cm.ContextMenuStrip IsNot Nothing AndAlso cm.ContextMenuStrip IsNot ContextMenuStrip Then cm.ContextMenuStrip.Show(Me, e.Location)
+        End If
         If s_OnMono AndAlso (ht.Type = DataGridViewHitTestType.RowHeader OrElse ht.Type = DataGridViewHitTestType.TopLeftHeader) Then
             Dim r As Rectangle = GetCellDisplayRectangle(ht.ColumnIndex, ht.RowIndex, False)
-            m_CellMouseDownRaised = False
-            OnCellMouseDown(New DataGridViewCellMouseEventArgs(ht.ColumnIndex, ht.RowIndex, e.X - r.X, e.Y - r.Y, e))
-            If Not m_CellMouseDownRaised Then Return
+            Try
+                OnCellMouseDown(New DataGridViewCellMouseEventArgs(ht.ColumnIndex, ht.RowIndex, e.X - r.X, e.Y - r.Y, e))
+                Return
+            Catch ex As ArgumentOutOfRangeException
+                ' Mono's own OnCellMouseDown knows data cells only: reaching it means the press
+                ' was passed on to the base grid.
+            End Try
         End If
         MyBase.OnMouseDown(e)
     End Sub
@@ -231,6 +235,63 @@ Partial Public Class SGrid
         End Get
         Set(ByVal value As DataGridViewCell)
             MyBase.FirstDisplayedCell = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The row whose height Mono is about to set from RowHeightInfoNeeded, or -1.
+    ''' </summary>
+    Private m_NeededRow As Integer = -1
+    Private m_ApplyingRowHeight As Boolean
+
+    ''' <summary>
+    ''' Mono reports no height the user drags as pushed; it only echoes each answer to
+    ''' RowHeightInfoNeeded as pushed, which the grid ignores. A height change the grid did not
+    ''' make itself is the user's, and becomes the height of all rows, as .NET's
+    ''' RowHeightInfoPushed makes it.
+    ''' </summary>
+    Protected Overrides Sub OnRowHeightChanged(ByVal e As DataGridViewRowEventArgs)
+        Dim byUser As Boolean = s_OnMono AndAlso e.Row.Index <> m_NeededRow AndAlso Not m_IgnoreRHPushed AndAlso Not m_ApplyingRowHeight
+        m_NeededRow = -1
+        If byUser Then
+            m_RowHeight = e.Row.Height
+            m_ApplyingRowHeight = True
+            For Each r As DataGridViewRow In Rows
+                r.Height = m_RowHeight
+            Next
+            m_ApplyingRowHeight = False
+        End If
+        MyBase.OnRowHeightChanged(e)
+    End Sub
+
+    ''' <summary>
+    ''' Mono's DataGridView only stores this value: it neither scrolls to the row set nor follows
+    ''' the user's scrolling. There the row is worked out from the scroll offset, and a row set is
+    ''' scrolled to through Mono's own scroll handling, as its mouse wheel does.
+    ''' </summary>
+    <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
+    Public Shadows Property FirstDisplayedScrollingRowIndex() As Integer
+        Get
+            If Not s_OnMono Then Return MyBase.FirstDisplayedScrollingRowIndex
+            Dim top As Integer = 0
+            For Each r As DataGridViewRow In Rows
+                If r.Visible Then
+                    If top + r.Height > VerticalScrollingOffset Then Return r.Index
+                    top += r.Height
+                End If
+            Next
+            Return -1
+        End Get
+        Set(ByVal value As Integer)
+            MyBase.FirstDisplayedScrollingRowIndex = value
+            If Not s_OnMono Then Return
+            Dim offset As Integer = 0
+            For i As Integer = 0 To value - 1
+                If Rows(i).Visible Then offset += Rows(i).Height
+            Next
+            offset = Math.Max(0, Math.Min(offset, VerticalScrollBar.Maximum - VerticalScrollBar.LargeChange + 1))
+            VerticalScrollBar.Value = offset
+            GetType(DataGridView).GetMethod("OnVScrollBarScroll", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {VerticalScrollBar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
         End Set
     End Property
 #End Region
@@ -1482,7 +1543,8 @@ Partial Public Class SGrid
     ''' </summary>
     Protected Overrides Sub OnRowHeightInfoPushed(ByVal e As System.Windows.Forms.DataGridViewRowHeightInfoPushedEventArgs)
         MyBase.OnRowHeightInfoPushed(e)
-        If m_IgnoreRHPushed Then Return
+        m_NeededRow = -1
+        If m_IgnoreRHPushed OrElse s_OnMono Then Return
         m_RowHeight = e.Height
         Me.Invalidate()
     End Sub
@@ -1492,6 +1554,7 @@ Partial Public Class SGrid
     ''' </summary>
     Protected Overrides Sub OnRowHeightInfoNeeded(ByVal e As System.Windows.Forms.DataGridViewRowHeightInfoNeededEventArgs)
         Dim step1 As Integer = 1
+        m_NeededRow = e.RowIndex
         MyBase.OnRowHeightInfoNeeded(e)
         step1 = 2
         Try
@@ -3518,6 +3581,12 @@ Partial Public Class SGrid
     End Sub
     Protected Overrides Sub OnScroll(e As ScrollEventArgs)
         MyBase.OnScroll(e)
+        ' Mono leaves the editing control where it was; .NET moves it with its cell.
+        If s_OnMono AndAlso EditingControl IsNot Nothing AndAlso CurrentCell IsNot Nothing Then
+            Dim r As Rectangle = GetCellDisplayRectangle(CurrentCell.ColumnIndex, CurrentCell.RowIndex, False)
+            EditingControl.Visible = r.Height > 0
+            If r.Height > 0 Then CurrentCell.PositionEditingControl(True, True, r, r, CurrentCell.InheritedStyle, False, False, False, False)
+        End If
     End Sub
     Private Sub SGrid_Scroll(sender As Object, e As ScrollEventArgs)
     End Sub

@@ -361,6 +361,8 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
 
     Private Sub m_Style_AttributeChanged(sender As Object, e As StyleChangeEventArgs) Handles m_Style.AttributeChanged
         Dim Bold As FontStyle
+        ' A font attribute starts from the font the cell shows when it has none of its own yet.
+        If e.AttrName.StartsWith("Font") AndAlso Style.Font Is Nothing Then Style.Font = InheritedStyle.Font
         ' The current font style is taken first, from the cell's own style if it has one,
         ' otherwise from the inherited one. That way each case below toggles one flag and keeps
         ' the rest. Bold|Italic with Font_Italic False becomes Bold.

@@ -553,8 +553,9 @@ Public Class SGridColumn : Inherits DataGridViewColumn
         Dim fst As FontStyle
         Dim clr As Color
 
-        ' The current font styles are captured first, so a change to one flag keeps the others.
-        ' With no font set, fst stays Regular.
+        ' The current font styles are captured first, so a change to one flag keeps the others. A
+        ' font attribute starts from the font the column shows when it has none of its own yet.
+        If e.AttrName.StartsWith("Font") AndAlso Me.DefaultCellStyle.Font Is Nothing Then Me.DefaultCellStyle.Font = InheritedStyle.Font
         If Me.DefaultCellStyle.Font IsNot Nothing Then fst = Me.DefaultCellStyle.Font.Style
         Select Case e.AttrName
             Case "BackColor"

@@ -110,12 +110,24 @@ Public Class GridHost
     End Sub
 
     ' ---- input through the X server ----
+    Shared Sub New()
+        Application.SetUnhandledExceptionMode(UnhandledExceptionMode.ThrowException)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the application's message loop for a while, as Application.Run does for a host, so
+    ''' that keys go through the controls' key preprocessing too.
+    ''' </summary>
     Public Shared Sub Pump(Optional ms As Integer = 80)
-        Dim until As DateTime = DateTime.Now.AddMilliseconds(ms)
-        Do
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        Loop While DateTime.Now < until
+        Dim loopContext As New ApplicationContext
+        Using t As New Timer With {.Interval = ms}
+            AddHandler t.Tick, Sub()
+                                   t.Stop()
+                                   loopContext.ExitThread()
+                               End Sub
+            t.Start()
+            Application.Run(loopContext)
+        End Using
     End Sub
 
     Public Shared Sub Xdo(args As String)

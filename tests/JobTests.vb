@@ -438,4 +438,161 @@ Public Class JobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Job15_ArrayModeShowsWritesAndKeepsStyles()
+        Using h As New GridHost(0, "A", "B")
+            Dim arr As New SGXArray
+            arr.ReDimArray(9, 1)
+            For r As Integer = 0 To 9
+                arr.Value(r, 0) = "a" & r
+                arr.Value(r, 1) = "b" & r
+            Next
+            Dim rowFetches As Integer = 0
+            AddHandler h.Grid.FetchRowStyle, Sub(s, e)
+                                                 If e.RowIndex = 2 Then rowFetches += 1
+                                             End Sub
+            h.Grid.Array = arr
+            Assert.Equal(SGridDataModeConstants.DataModeXArray, h.Grid.DataMode)
+            Assert.Equal(10, h.Grid.ApproxCount)
+            Assert.Equal("b3", h.Shown(1, 3))
+            h.MoveTo(0, 4)
+            GridHost.TypeText("z")
+            GridHost.Key("Tab")
+            Assert.Equal("z", arr.Value(4, 0))
+            h.PaintedStyle(0, 2)
+            h.PaintedStyle(1, 2)
+            Assert.Equal(1, rowFetches)
+            h.Grid.RefetchRow(2)
+            h.PaintedStyle(0, 2)
+            Assert.Equal(2, rowFetches)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job16_CellBasedSettingsReachTheEditorAndTheCellStyle()
+        Using h As New GridHost(6, "A", "B")
+            h.Grid.CellBased = True
+            Dim clicked As Object = Nothing
+            AddHandler h.Grid.ButtonClick, Sub(s, e) clicked = e.Bookmark
+            Dim one As SGridCell = h.Grid.SCells(0, 1)
+            one.ValueItems.Add("A1", "One")
+            one.ValueItems.Translate = True
+            h.Grid.InvalidateCell(0, 1)
+            Assert.Equal("One", h.Shown(0, 1))
+            h.MoveTo(1, 2)
+            h.Grid.SCells(1, 2).Button = True
+            GridHost.Pump()
+            Dim cell As Rectangle = h.Grid.GetCellDisplayRectangle(1, 2, False)
+            h.Click(New Point(cell.Right - 6, cell.Y + cell.Height \ 2))
+            Assert.Equal("K2", clicked)
+            h.Grid.SCells(1, 3).Locked = True
+            h.MoveTo(1, 3)
+            GridHost.TypeText("x")
+            Assert.Equal("B3", h.Grid.Text)
+            Dim styled As SGridCell = h.Grid.SCells(0, 4)
+            styled.SGStyle.BackColor = Color.Pink
+            styled.SGStyle.Font_Bold = True
+            Assert.Equal(Color.Pink, styled.Style.BackColor)
+            Assert.True(styled.Style.Font.Bold)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job17_NotificationsReachTheHost()
+        Using h As New GridHost(40, "A", "B")
+            AddHandler h.Grid.FetchCellTips, Sub(s, e) h.Log.Add("FetchCellTips " & Convert.ToString(e.Bookmark))
+            Dim menu As New ContextMenuStrip
+            menu.Items.Add("Copy")
+            AddHandler h.Grid.GetContextMenu, Sub(s, e)
+                                                  h.Log.Add("GetContextMenu " & Convert.ToString(e.Bookmark))
+                                                  e.ContextMenuStrip = menu
+                                              End Sub
+            AddHandler h.Grid.DblClick, Sub(s, e) h.Log.Add("DblClick " & Convert.ToString(e.Bookmark))
+            AddHandler h.Grid.HeadClick, Sub(s, e) h.Log.Add("HeadClick " & e.ColumnIndex)
+            AddHandler h.Grid.ColResize, Sub(s, e) h.Log.Add("ColResize " & e.Column.Index)
+            AddHandler h.Grid.RowResize, Sub(s, e) h.Log.Add("RowResize")
+            AddHandler h.Grid.KeyDown, Sub(s, e) h.Log.Add("KeyDown " & e.KeyCode.ToString())
+            AddHandler h.Grid.PostEvent, Sub(s, e) h.Log.Add("PostEvent " & e.MessageID)
+            h.MoveTo(0, 0)
+            GridHost.Xdo("mousemove " & h.Grid.PointToScreen(h.CellCenter(1, 3)).X & " " & h.Grid.PointToScreen(h.CellCenter(1, 3)).Y)
+            h.Click(h.CellCenter(1, 5), button:=3)
+            Assert.True(menu.Visible)
+            menu.Close()
+            GridHost.ClickScreen(h.Grid.PointToScreen(h.CellCenter(1, 6)), repeat:=2)
+            h.Click(New Point(h.CellCenter(1, 0).X, h.Grid.ColumnHeadersHeight \ 2))
+            h.Grid.Columns(0).Width = 120
+            h.Grid.Rows(2).Height = 40
+            GridHost.Key("Down")
+            Assert.True(h.Grid.PostMsg(7))
+            GridHost.Pump()
+            Assert.True(h.Grid.PostMsg(8, True))
+            h.Grid.Invalidate()
+            GridHost.Pump()
+            For Each expected As String In {"FetchCellTips K3", "GetContextMenu K5", "DblClick K6", "HeadClick 1", "ColResize 0", "RowResize", "KeyDown Down", "PostEvent 7", "PostEvent 8"}
+                Assert.Contains(expected, h.Log)
+            Next
+            Dim row, col As Integer
+            Dim text As String = Nothing
+            Assert.True(h.Grid.CellContaining(h.CellCenter(1, 4).X, h.CellCenter(1, 4).Y, row, col, text))
+            Assert.Equal({4, 1}, {row, col})
+            Assert.Equal("B4", text)
+            Assert.Equal(DataGridViewHitTestType.Cell, h.Grid.PointAt(h.CellCenter(1, 4).X, h.CellCenter(1, 4).Y))
+            Assert.Equal("K4", h.Grid.RowBookmark(4))
+            Assert.Equal(2, h.Grid.VisibleCols)
+            Assert.InRange(h.Grid.VisibleRows, 5, 40)
+            Assert.NotEqual(Color.Empty, h.Grid.HDRSelectedColor)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job18_RowHeightFollowsTheFontAndTheUsersDrag()
+        Using h As New GridHost(50, "A", "B")
+            h.Grid.FirstRow = 10
+            h.MoveTo(1, 12)
+            Dim before As Integer = h.Grid.RowHeight
+            h.Grid.Font = New Font(h.Grid.Font.FontFamily, 16)
+            GridHost.Pump()
+            Assert.True(h.Grid.RowHeight > before)
+            Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(30).Height)
+            Assert.Equal(10, h.Grid.FirstRow)
+            Assert.Equal(New Point(1, 12), h.Grid.CurrentCellAddress)
+            Dim header As Rectangle = h.Grid.GetCellDisplayRectangle(-1, 14, False)
+            Dim p As Point = h.Grid.PointToScreen(New Point(header.X + header.Width \ 2, header.Bottom - 1))
+            GridHost.Xdo("mousemove " & p.X & " " & p.Y & " mousedown 1 mousemove " & p.X & " " & (p.Y + 12) & " mouseup 1")
+            GridHost.Pump(200)
+            Assert.Equal(h.Grid.Rows(14).Height, h.Grid.RowHeight)
+            Assert.True(h.Grid.RowHeight > before)
+            Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(40).Height)
+            h.Grid.MarqueeStyle = MarqueeStyleConstants.dbgHighlightCell
+            Assert.Equal(DataGridViewEditMode.EditProgrammatically, h.Grid.EditMode)
+            Assert.False(h.Grid.IsCurrentCellInEditMode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job19_EditorTextBoxRulesForPasteCutAndTheWheel()
+        Using h As New GridHost(60, "A", "B")
+            h.Grid(0).ValueItems.Add("A0", "Active")
+            h.Grid(0).ValueItems.Add("P", "Pending")
+            h.Grid(0).ValueItems.Translate = True
+            h.MoveTo(0, 0)
+            Clipboard.SetText("pen")
+            GridHost.Key("ctrl+v")
+            Assert.Equal("Pending", h.Grid.Text)
+            GridHost.Key("ctrl+a", "ctrl+x")
+            Assert.Equal("Pending", h.Grid.Text)
+            h.MoveTo(1, 0)
+            GridHost.Key("ctrl+a", "ctrl+x")
+            Assert.Equal("", h.Grid.Text)
+            Dim box As SGridEditorTextBox = h.Grid.EditingControl.Controls.OfType(Of SGridEditorTextBox)().First()
+            box.SetInternalMargins(New Margins With {.Left = 4, .Right = 2})
+            box.SetInternalMargins(3)
+            Assert.NotNull(box.DefaultInternalMargins)
+            Dim first As Integer = h.Grid.FirstRow
+            Dim p As Point = h.Grid.PointToScreen(h.CellCenter(1, 0))
+            GridHost.Xdo("mousemove " & p.X & " " & p.Y & " click --repeat 3 5")
+            Assert.True(h.Grid.FirstRow > first)
+        End Using
+    End Sub
+
 End Class
