@@ -13,7 +13,7 @@ Public Class Person
     Public Id As Integer
     Public Name As String
     Public Status As String
-    Public Member As Boolean
+    Public Member As Integer
     Public City As String
     Public Area As String
     Public Note As String
@@ -36,7 +36,7 @@ Public Class PeopleForm
         Dim statuses As String() = {"A", "I", "P"}
         Dim areas As String() = {"Europe.North", "Europe.South", "Asia.East", "Asia"}
         For i As Integer = 1 To 300
-            m_People.Add(New Person With {.Id = i, .Name = "Person " & i, .Status = statuses(i Mod 3), .Member = (i Mod 2 = 0),
+            m_People.Add(New Person With {.Id = i, .Name = "Person " & i, .Status = statuses(i Mod 3), .Member = i Mod 2,
                          .City = m_Cities(i Mod m_Cities.Length), .Area = areas(i Mod areas.Length), .Note = ""})
         Next
         m_View = m_People.ToList()
@@ -90,7 +90,7 @@ Public Class PeopleForm
         Select Case field
             Case "Name" : p.Name = text
             Case "Status" : p.Status = text
-            Case "Member" : p.Member = (text <> "" AndAlso CBool(text))
+            Case "Member" : p.Member = CInt(Val(text))
             Case "City" : p.City = text
             Case "Area" : p.Area = text
             Case "Note" : p.Note = text
@@ -170,7 +170,22 @@ Public Class PeopleForm
     End Sub
 
     ' ---- filter bar ----
+    ' The rows are narrowed once the user leaves the filter row: a new row count while the filter
+    ' cell is being edited would end that edit.
+    Private m_FilterPending As Boolean
+
     Private Sub Grid_FilterChange(sender As Object, e As EventArgs) Handles Grid.FilterChange
+        m_FilterPending = True
+    End Sub
+
+    Private Sub Grid_CurrentCellChanged(sender As Object, e As EventArgs) Handles Grid.CurrentCellChanged
+        If m_FilterPending AndAlso Not Grid.FilterActive Then
+            m_FilterPending = False
+            BeginInvoke(New MethodInvoker(AddressOf ApplyFilter))
+        End If
+    End Sub
+
+    Private Sub ApplyFilter()
         m_View = m_People.Where(Function(p) Grid.Columns.Cast(Of SGridColumn)().All(
             Function(c) c.FilterText = "" OrElse Convert.ToString(FieldValue(p, c.DataField)).IndexOf(c.FilterText, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
         Grid.ApproxCount = m_View.Count

@@ -119,6 +119,10 @@ Partial Public Class SGrid
     ''' and passes through it: no move of the user's.
     ''' </summary>
     Private m_MonoPlaceholderMove As Boolean
+    ''' <summary>
+    ''' The row the current cell is being moved to.
+    ''' </summary>
+    Private m_MoveToRow As Integer = -1
 
     ''' <summary>
     ''' A cell in edit is dirty once its editor reports a change.
@@ -177,6 +181,15 @@ Partial Public Class SGrid
     ''' would keep Tab, Enter and the arrows. The keys the grid moves or selects with are asked
     ''' about here as .NET's DataGridView asks, and the grid processes those the editor leaves.
     ''' </summary>
+    ''' <summary>
+    ''' A key the editor was found to want in ProcessDialogKey, so it is not asked twice.
+    ''' </summary>
+    Private m_KeyForEditor As Keys
+
+    Private Function EditorWantsKey(ByVal keyData As Keys) As Boolean
+        Return IsCurrentCellInEditMode AndAlso m_Editor IsNot Nothing AndAlso m_Editor Is EditingControl AndAlso m_Editor.EditingControlWantsInputKey(keyData, True)
+    End Function
+
     Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
         Const WM_KEYDOWN As Integer = &H100
         Const WM_SYSKEYDOWN As Integer = &H104
@@ -185,8 +198,13 @@ Partial Public Class SGrid
             Select Case ke.KeyCode
                 Case Keys.Tab, Keys.Up, Keys.Down, Keys.PageDown, Keys.PageUp, Keys.Left, Keys.Right, Keys.F2, Keys.Home,
                      Keys.End, Keys.Enter, Keys.Delete, Keys.Escape, Keys.Insert
-                    If m_Editor.EditingControlWantsInputKey(ke.KeyData, True) Then Return False
-                    If m.Msg = WM_KEYDOWN AndAlso ProcessDataGridViewKey(ke) Then Return True
+                    If ke.KeyData = m_KeyForEditor Then
+                        m_KeyForEditor = Keys.None
+                    ElseIf EditorWantsKey(ke.KeyData) Then
+                        Return False
+                    ElseIf m.Msg = WM_KEYDOWN AndAlso ProcessDataGridViewKey(ke) Then
+                        Return True
+                    End If
             End Select
         End If
         Return MyBase.ProcessKeyPreview(m)
@@ -489,6 +507,15 @@ Partial Public Class SGrid
     ''' returns False.
     ''' </summary>
     Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        ' Mono's DataGridView handles Tab, Enter and Escape here without asking the editing control,
+        ' whose Escape closes an open list; it is asked first, as .NET asks it.
+        Select Case keyData And Keys.KeyCode
+            Case Keys.Tab, Keys.Enter, Keys.Escape
+                If s_OnMono AndAlso EditorWantsKey(keyData) Then
+                    m_KeyForEditor = keyData
+                    Return False
+                End If
+        End Select
         ' to prevent Alt-Up from exiting dropdown list
         If (keyData And System.Windows.Forms.Keys.Alt) = System.Windows.Forms.Keys.Alt Then Return MyBase.ProcessDialogKey(keyData)
 
@@ -1439,8 +1466,9 @@ Partial Public Class SGrid
     End Sub
     Protected Overrides Sub OnRowLeave(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
         If g_AccentCurrentRow Then InvalidateRow(e.RowIndex)
-        ' Mono raises no row validation when the current row changes; .NET does, after the cell's.
-        If s_OnMono AndAlso Not m_MonoPlaceholderMove Then
+        ' Mono raises no row validation when the current row changes (and raises RowLeave for a move
+        ' within the row too); .NET does, after the cell's.
+        If s_OnMono AndAlso Not m_MonoPlaceholderMove AndAlso m_MoveToRow <> e.RowIndex Then
             Dim rve As New DataGridViewCellCancelEventArgs(e.ColumnIndex, e.RowIndex)
             OnRowValidating(rve)
             If Not rve.Cancel Then OnRowValidated(e)
@@ -1653,6 +1681,7 @@ Partial Public Class SGrid
         If m_SkipHackingCurrentCell OrElse m_Disposing OrElse (nccol = -1 And ncr = -1) Then
             ' NeedSelectAll is on only for the duration of the base call.
             If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = True
+            m_MoveToRow = ncr
             res = MyBase.SetCurrentCellAddressCore(nccol, ncr, setAnchorCellAddress, validateCurrentCell, throughMouseClick) ' Base interprets (-1,-1) as Cancel Edit request
             If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = False
             ' The headers of the old and new column are repainted so the current-column highlight
@@ -1731,6 +1760,7 @@ Partial Public Class SGrid
         If nccol = -1 Then nccol = columnIndex
 
         If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = True
+        m_MoveToRow = ncr
         res = MyBase.SetCurrentCellAddressCore(nccol, ncr, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
         If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = False
         If nccol <> current Then
@@ -3041,8 +3071,9 @@ Partial Public Class SGrid
         c = Me(e.ColumnIndex)
 
         UserCS = CalculateCellStyle(e.RowIndex, e.ColumnIndex, e.CellStyle)
+        ' Applied in place: Mono drops a replaced style when FormattingApplied is set below.
         If UserCS IsNot e.CellStyle Then
-            e.CellStyle = UserCS
+            e.CellStyle.ApplyStyle(UserCS)
         End If
         ' Translation values / items
         If c IsNot Nothing AndAlso c.hasValueItems AndAlso c.ValueItems.Translate Then
