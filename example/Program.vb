@@ -154,7 +154,7 @@ Public Class PeopleForm
         If m_NewPerson IsNot Nothing Then
             Dim added As Person = m_NewPerson
             m_NewPerson = Nothing
-            Grid.Bookmark = added.Id
+            Grid.RefreshRow(added.Id)
             UpdateFooter()
         End If
     End Sub
