@@ -105,7 +105,7 @@ Partial Public Class SGrid
         m_FirstDisplayedRowIndex = -1
         VirtualMode = True
     End Sub
-#Region "Edit state"
+#Region "Where Mono's DataGridView differs"
     ' Mono's DataGridView keeps no dirty state for the current cell (its NotifyCurrentCellDirty only
     ' repaints, and nothing resets EditingControlValueChanged), in virtual mode calls a row dirty
     ' only when a RowDirtyStateNeeded handler says so, and raises CellValidating and CellValidated
