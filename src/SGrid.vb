@@ -177,11 +177,6 @@ Partial Public Class SGrid
     Friend Shared ReadOnly s_OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
 
     ''' <summary>
-    ''' Mono asks the editing control about every key as if the grid wanted none, so the editor
-    ''' would keep Tab, Enter and the arrows. The keys the grid moves or selects with are asked
-    ''' about here as .NET's DataGridView asks, and the grid processes those the editor leaves.
-    ''' </summary>
-    ''' <summary>
     ''' A key the editor was found to want in ProcessDialogKey, so it is not asked twice.
     ''' </summary>
     Private m_KeyForEditor As Keys
@@ -190,6 +185,11 @@ Partial Public Class SGrid
         Return IsCurrentCellInEditMode AndAlso m_Editor IsNot Nothing AndAlso m_Editor Is EditingControl AndAlso m_Editor.EditingControlWantsInputKey(keyData, True)
     End Function
 
+    ''' <summary>
+    ''' Mono asks the editing control about every key as if the grid wanted none, so the editor
+    ''' would keep Tab, Enter and the arrows. The keys the grid moves or selects with are asked
+    ''' about here as .NET's DataGridView asks, and the grid processes those the editor leaves.
+    ''' </summary>
     Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
         Const WM_KEYDOWN As Integer = &H100
         Const WM_SYSKEYDOWN As Integer = &H104
