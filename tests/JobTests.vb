@@ -279,6 +279,13 @@ Public Class JobTests
             Assert.Equal(2, rowFetches)
             h.Grid(0).HeadBackColor = Color.Orange
             Assert.Equal(Color.Orange, h.PaintedStyle(0, -1).BackColor)
+            Dim ownerDrawn As Integer = 0
+            AddHandler h.Grid.OwnerDrawCell, Sub(s, e)
+                                                 ownerDrawn += 1
+                                                 e.Handled = True
+                                             End Sub
+            h.PaintedStyle(1, 1)
+            Assert.True(ownerDrawn > 0)
             h.Grid.BackgroundColor = Color.Gray
             Assert.Equal(Color.Gray, h.Grid.Styles("NoText").BackColor)
             Assert.Equal(h.Grid.BSelectedColor, h.Grid.DefaultCellStyle.SelectionBackColor)
