@@ -3693,6 +3693,8 @@ Partial Public Class SGrid
                 stage = 10
             Else
                 stage = 11
+                ' Mono's RemoveAll leaves a tip that is showing on screen.
+                If s_OnMono Then GridToolTip.Hide(Me)
                 GridToolTip.RemoveAll()
                 stage = 12
             End If
@@ -3757,7 +3759,7 @@ Partial Public Class SGrid
         Dim stage As Integer = 1
         Try
             stage = 2
-            OnCellDoubleClick(New DataGridViewCellEventArgs(Col, Row))
+            OnCellDoubleClick(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
             stage = 3
         Catch ex As Exception
             stage = 4

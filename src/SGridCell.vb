@@ -366,7 +366,7 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
         ' The current font style is taken first, from the cell's own style if it has one,
         ' otherwise from the inherited one. That way each case below toggles one flag and keeps
         ' the rest. Bold|Italic with Font_Italic False becomes Bold.
-        Bold = If(HasStyle, Style.Font.Style, InheritedStyle.Font.Style)
+        Bold = If(HasStyle AndAlso Style.Font IsNot Nothing, Style.Font.Style, InheritedStyle.Font.Style)
 
         Select Case e.AttrName
             Case "BackColor"
@@ -374,7 +374,7 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
             Case "ForeColor"
                 Me.Style.ForeColor = CType(e.AttrValue, Color)
             Case "BorderColor"
-            Case "Font_Name"
+            Case "Font"
                 Me.Style.Font = CType(e.AttrValue, Font)
             Case "Font_Bold"
                 If CBool(e.AttrValue) Then

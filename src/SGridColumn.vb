@@ -555,7 +555,8 @@ Public Class SGridColumn : Inherits DataGridViewColumn
 
         ' The current font styles are captured first, so a change to one flag keeps the others. A
         ' font attribute starts from the font the column shows when it has none of its own yet.
-        If e.AttrName.StartsWith("Font") AndAlso Me.DefaultCellStyle.Font Is Nothing Then Me.DefaultCellStyle.Font = InheritedStyle.Font
+        ' Mono gives a column's inherited style no font; the grid's font is the one shown there.
+        If e.AttrName.StartsWith("Font") AndAlso Me.DefaultCellStyle.Font Is Nothing Then Me.DefaultCellStyle.Font = If(SGrid.s_OnMono AndAlso InheritedStyle.Font Is Nothing, DataGridView.Font, InheritedStyle.Font)
         If Me.DefaultCellStyle.Font IsNot Nothing Then fst = Me.DefaultCellStyle.Font.Style
         Select Case e.AttrName
             Case "BackColor"
@@ -564,7 +565,7 @@ Public Class SGridColumn : Inherits DataGridViewColumn
                 Me.DefaultCellStyle.ForeColor = CType(e.AttrValue, Color)
             ' BorderColor is accepted and changes nothing on the column.
             Case "BorderColor"
-            Case "Font_Name"
+            Case "Font"
                 Me.DefaultCellStyle.Font = CType(e.AttrValue, Font)
             Case "Font_Bold"
                 If CBool(e.AttrValue) Then

@@ -498,8 +498,11 @@ Public Class JobTests
             Assert.Equal("B3", h.Grid.Text)
             Dim styled As SGridCell = h.Grid.SCells(0, 4)
             styled.SGStyle.BackColor = Color.Pink
+            styled.SGStyle.ForeColor = Color.Green
+            styled.SGStyle.Font_Name = FontFamily.GenericSerif.Name
             styled.SGStyle.Font_Bold = True
-            Assert.Equal(Color.Pink, styled.Style.BackColor)
+            Assert.Equal({Color.Pink, Color.Green}, {styled.Style.BackColor, styled.Style.ForeColor})
+            Assert.Equal(FontFamily.GenericSerif.Name, styled.Style.Font.Name)
             Assert.True(styled.Style.Font.Bold)
         End Using
     End Sub
@@ -548,6 +551,10 @@ Public Class JobTests
             Assert.Equal(2, h.Grid.VisibleCols)
             Assert.InRange(h.Grid.VisibleRows, 5, 40)
             Assert.NotEqual(Color.Empty, h.Grid.HDRSelectedColor)
+            h.Grid.FirstRow = 20
+            h.MoveTo(1, 25)
+            GridHost.ClickScreen(h.Grid.PointToScreen(h.CellCenter(1, 25)), repeat:=2)
+            Assert.Contains("DblClick K25", h.Log)
         End Using
     End Sub
 

@@ -38,6 +38,14 @@ Public Class RuleTests
             Assert.Equal(Color.Navy, h.Grid.Styles("Normal").ForeColor)
             h.Grid.Styles("Normal").BackColor = Color.Linen
             Assert.Equal(Color.Linen, rowStyle.BackColor)
+
+            Dim column As SGridColumn = h.Grid(0)
+            column.Style.Font_Bold = True
+            column.Style.Font_Name = FontFamily.GenericSerif.Name
+            column.Style.Font_Size = 15
+            h.Grid.RefetchCol(0)
+            Dim shown As Font = h.PaintedStyle(0, 2).Font
+            Assert.Equal({FontFamily.GenericSerif.Name, "15", "True"}, {shown.Name, shown.Size.ToString(), shown.Bold.ToString()})
         End Using
     End Sub
 
