@@ -427,6 +427,15 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
         End Get
     End Property
 
+    ''' <summary>
+    ''' Mono parses the edited text with a converter for the type of the value the cell holds
+    ''' (a Boolean rejects "1"); .NET parses it with the cell's ValueType, String.
+    ''' </summary>
+    Public Overrides Function ParseFormattedValue(ByVal formattedValue As Object, ByVal cellStyle As DataGridViewCellStyle, ByVal formattedValueTypeConverter As System.ComponentModel.TypeConverter, ByVal valueTypeConverter As System.ComponentModel.TypeConverter) As Object
+        If SGrid.s_OnMono AndAlso valueTypeConverter Is Nothing Then valueTypeConverter = System.ComponentModel.TypeDescriptor.GetConverter(ValueType)
+        Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
+    End Function
+
     Public Overrides ReadOnly Property DefaultNewRowValue As Object
         Get
             ' New rows start as an empty string, matching the String ValueType.

@@ -11,6 +11,8 @@ Partial Class SGridEditor
             End If
         Finally
             MyBase.Dispose(disposing)
+            ' A disposed editor lets go of the drop-down's events.
+            If disposing Then m_DropDown = Nothing
         End Try
     End Sub
 

@@ -485,8 +485,8 @@ Partial Public Class SGridEditor
 
     ''' <summary>
     ''' With value items, the state is checked when the text equals the display value mapped to
-    ''' True. Otherwise a numeric text converts through CBool, so "0" is unchecked and any other
-    ''' number, such as "2" or "-1", is checked. A non-numeric text is unchecked.
+    ''' True. Otherwise a numeric or Boolean text converts through CBool, so "0" and "False" are
+    ''' unchecked and any other number, such as "2" or "-1", is checked. Any other text is unchecked.
     ''' </summary>
     <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden), Browsable(False)> _
     Public ReadOnly Property Checked() As Boolean
@@ -495,7 +495,7 @@ Partial Public Class SGridEditor
                 If m_ValueItems IsNot Nothing AndAlso m_ValueItems.Count > 0 Then
                     If m_ValueItems.FindDisplayValue(True).ToString = txTxt.Text Then Return True
                 Else
-                    If IsNumeric(txTxt.Text) Then Return CBool(txTxt.Text)
+                    If IsNumeric(txTxt.Text) OrElse Boolean.TryParse(txTxt.Text, Nothing) Then Return CBool(txTxt.Text)
                 End If
             End If
             Return False
@@ -590,8 +590,14 @@ Partial Public Class SGridEditor
 
 #End Region
 
+    Private m_Entering As Boolean
+
     Private Sub SGridEditor_Enter(sender As Object, e As EventArgs) Handles MyBase.Enter
+        ' Mono raises Enter again from txTxt.Select() while its end of edit focuses the editor.
+        If SGrid.s_OnMono AndAlso m_Entering Then Return
+        m_Entering = True
         txTxt.Select()
+        m_Entering = False
     End Sub
 
     Private Sub SGridEditor_FontChanged(sender As Object, e As EventArgs) Handles MyBase.FontChanged
@@ -870,12 +876,12 @@ Partial Public Class SGridEditor
         m_DropDown.OnUnboundFindData(a_Args)
 
         m_DropDown.Rebind()
-        If a_Args.NewLocation IsNot Nothing Then
-            m_DropDown.Bookmark = a_Args.NewLocation
-        End If
-
         If Not (AcceptFullMatch AndAlso a_Args.NewLocation IsNot Nothing AndAlso a_Args.Value IsNot Nothing AndAlso a_Args.FoundValue IsNot Nothing AndAlso a_Args.Value.ToString = a_Args.FoundValue.ToString) Then
             ShowDDControl()
+        End If
+        ' Set after showing, as btnBtn_Click does: the list's first showing resets its row.
+        If a_Args.NewLocation IsNot Nothing Then
+            m_DropDown.Bookmark = a_Args.NewLocation
         End If
 
         ' automatically hilight/select the "FoundValue" row in the grid.
@@ -1409,9 +1415,9 @@ Partial Public Class SGridEditor
                 seTree.BeginUpdate()
                 ' Tree node keys must be lowercase dotted full paths. For example, "a.b.c" expands
                 ' the nodes keyed "a" and "a.b" and selects "a.b.c". If the last key is missing,
-                ' the text is cleared. An empty text selects the root node at index 1.
+                ' no node is selected and the text stays. An empty text selects the first root.
                 If txTxt.Text = "" Then
-                    nseltree = seTree.Nodes(1)
+                    nseltree = seTree.Nodes(0)
                 Else
                     Dim x As Integer = 1
                     Dim y As Integer
@@ -1429,8 +1435,6 @@ Partial Public Class SGridEditor
                             n = seTree.Nodes.Find(Value.ToLower, True)
                             If Not n Is Nothing AndAlso n.Count > 0 Then
                                 nseltree = n(0)
-                            Else
-                                txTxt.Text = ""
                             End If
                         End If
                     Loop Until y = 0

@@ -357,6 +357,25 @@ Public Class JobTests
             Assert.Equal("Yes", h.Grid.Text)
             GridHost.Key("space")
             Assert.Contains("BeforeColUpdate No", h.Log)
+
+            h.Grid(0).CheckBox = True
+            For r As Integer = 0 To 4
+                h.Rows(r)("A") = True
+            Next
+            h.Grid.ReBind()
+            h.MoveTo(0, 1)
+            Assert.True(CType(h.Grid.EditingControl, SGridEditor).Checked)
+            cell = h.Grid.GetCellDisplayRectangle(0, 1, False)
+            h.Click(New Point(cell.X + 9, cell.Y + cell.Height \ 2))
+            Assert.Equal("0", h.Shown(0, 1))
+            GridHost.Pump(600)
+            h.Click(New Point(cell.X + 9, cell.Y + cell.Height \ 2))
+            Assert.Equal("1", h.Shown(0, 1))
+            AddHandler h.Grid.BeforeColUpdate, Sub(s, e) e.Cancel = Convert.ToString(e.FormattedValue) = "x"
+            h.MoveTo(0, 3)
+            GridHost.TypeText("x")
+            h.Click(h.CellCenter(1, 4))
+            Assert.Equal(New Point(0, 3), h.Grid.CurrentCellAddress)
         End Using
     End Sub
 
@@ -402,6 +421,16 @@ Public Class JobTests
             GridHost.Key("Return")
             Assert.Contains("DropDownClose", h.Log)
             Assert.Equal("Tartu", h.Shown(1, 1))
+            h.MoveTo(1, 2)
+            GridHost.Key("F4")
+            Assert.True(h.Grid.IsDropDownVisible)
+            GridHost.Key("Escape")
+            h.Grid(1).AllowAutoDrop = True
+            h.Grid(1).ForceAutoDrop = True
+            h.MoveTo(1, 3)
+            GridHost.TypeText("vi")
+            Assert.True(h.Grid.IsDropDownVisible)
+            Assert.Equal("C4", dd.Bookmark)
         End Using
     End Sub
 
@@ -428,6 +457,18 @@ Public Class JobTests
             Assert.Equal("Asia.East", h.Grid.Text)
             GridHost.Key("Return")
             Assert.Equal("Asia.East", h.Shown(1, 2))
+            h.Rows(3)("Area") = "Nowhere"
+            h.Grid.ReBind()
+            h.MoveTo(1, 3)
+            h.Log.Clear()
+            GridHost.Key("F4", "Escape", "Down")
+            Assert.Equal("Nowhere", h.Shown(1, 3))
+            Assert.DoesNotContain("AfterColUpdate", h.Log)
+            h.Rows(1)("Area") = ""
+            h.Grid.ReBind()
+            h.MoveTo(1, 1)
+            GridHost.Key("F4")
+            Assert.Equal("Europe", h.Grid.Text)
         End Using
     End Sub
 
