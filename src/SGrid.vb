@@ -377,7 +377,7 @@ Partial Public Class SGrid
     Private Function GridRowNum(ByVal DBRowNum As Integer) As Integer
         Return DBRowNum + SpecialRowsCount()
     End Function
-    Private Function DBRowNum(ByVal GridRowNum As Integer) As Integer
+    Friend Function DBRowNum(ByVal GridRowNum As Integer) As Integer
         Return GridRowNum - SpecialRowsCount()
     End Function
     ''' <summary>
@@ -1475,9 +1475,15 @@ Partial Public Class SGrid
         End If
         MyBase.OnRowLeave(e)
     End Sub
+    ''' <summary>
+    ''' The color OnRowPrePaint filled the row header with, or Empty.
+    ''' </summary>
+    Private m_RowHeaderFill As Color
+
     ' Changes brush to the color used for row header cell of self-linked row
     Protected Overrides Sub OnRowPrePaint(ByVal e As System.Windows.Forms.DataGridViewRowPrePaintEventArgs)
         MyBase.OnRowPrePaint(e)
+        m_RowHeaderFill = Color.Empty
         ' Only with row selection on, row headers visible, and the background being painted. Rows
         ' in the bookmark selection are filled with the selection color across the header and
         ' visible columns, less the horizontal scroll offset. Background is removed from
@@ -1485,8 +1491,9 @@ Partial Public Class SGrid
         If (Me.AllowRowSelect) AndAlso RowHeadersVisible AndAlso (e.PaintParts And DataGridViewPaintParts.Background) = DataGridViewPaintParts.Background Then
             Dim rc As Rectangle
             If m_SelBookmarks.ContainsKey(DBRowNum(e.RowIndex)) Then
-                rc = New Rectangle(e.RowBounds.Left, e.RowBounds.Top, Me.RowHeadersWidth + Me.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) - Me.HorizontalScrollingOffset, e.RowBounds.Height)
-                Using gb As Brush = New SolidBrush(DefaultCellStyle.SelectionBackColor)
+                rc = New Rectangle(e.RowBounds.Left, e.RowBounds.Top, Me.RowHeadersWidth + VisibleColumnsWidth() - Me.HorizontalScrollingOffset, e.RowBounds.Height)
+                m_RowHeaderFill = DefaultCellStyle.SelectionBackColor
+                Using gb As Brush = New SolidBrush(m_RowHeaderFill)
                     e.Graphics.FillRectangle(gb, rc)
                 End Using
                 e.PaintParts = e.PaintParts And Not DataGridViewPaintParts.Background
@@ -1494,7 +1501,8 @@ Partial Public Class SGrid
                 ' CurrentCellAddress is not updated after KeyDown and before RowCOlChange
                 If CurrentCellAddress.Y = e.RowIndex Then
                     rc = New Rectangle(e.RowBounds.Left, e.RowBounds.Top, Me.RowHeadersWidth, e.RowBounds.Height)
-                    Using gb As Brush = New SolidBrush(c_Color_HdrSelectedB)
+                    m_RowHeaderFill = c_Color_HdrSelectedB
+                    Using gb As Brush = New SolidBrush(m_RowHeaderFill)
                         e.Graphics.FillRectangle(gb, rc)
                     End Using
                     e.PaintParts = e.PaintParts And Not DataGridViewPaintParts.Background
@@ -1502,6 +1510,13 @@ Partial Public Class SGrid
             End If
         End If
     End Sub
+    ''' <summary>
+    ''' Mono's Columns.GetColumnsWidth always gives 0; there the visible columns' widths are summed.
+    ''' </summary>
+    Private Function VisibleColumnsWidth() As Integer
+        If Not s_OnMono Then Return Columns.GetColumnsWidth(DataGridViewElementStates.Visible)
+        Return Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width)
+    End Function
     Protected Overrides Sub OnRowPostPaint(ByVal e As System.Windows.Forms.DataGridViewRowPostPaintEventArgs)
         Dim myPen As Pen
         Dim marginwt As Integer
@@ -1510,7 +1525,7 @@ Partial Public Class SGrid
 
             If CurrentCellAddress.Y = e.RowIndex Then
                 ' figure out the end of the control
-                marginwt = Me.RowHeadersWidth + Me.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) - Me.HorizontalScrollingOffset - 2
+                marginwt = Me.RowHeadersWidth + VisibleColumnsWidth() - Me.HorizontalScrollingOffset - 2
                 myPen = Pens.DeepSkyBlue
                 e.Graphics.DrawLine(myPen, e.RowBounds.Left, e.RowBounds.Top, e.RowBounds.Left + marginwt, e.RowBounds.Top)
                 e.Graphics.DrawLine(myPen, e.RowBounds.Left, e.RowBounds.Bottom - 2, e.RowBounds.Left + marginwt, e.RowBounds.Bottom - 2)
@@ -2609,7 +2624,7 @@ Partial Public Class SGrid
     Public Sub RefreshEditorStyle()
         If m_Editor Is Nothing Then Return
         If CurrentRow Is Nothing Then Return
-        m_Editor.IsOnSelectedRow = SelBookmarks.ContainsKey(CurrentRow.Index)
+        m_Editor.IsOnSelectedRow = SelBookmarks.ContainsKey(DBRowNum(CurrentRow.Index))
         m_Editor.ApplyCellStyleToEditingControl(CalculateCellStyle(CurrentCellAddress.Y, CurrentCellAddress.X, CurrentCell.InheritedStyle))
     End Sub
     Public Sub RefreshCol(Optional ByVal Col As Integer = -1)
@@ -3108,6 +3123,14 @@ Partial Public Class SGrid
         Dim cell_text As String
         Dim cel As SGridCell
         RaiseEvent OwnerDrawCell(sender, e)
+        ' Mono fills a row header white after RowPrePaint: the fill RowPrePaint made is drawn again.
+        If s_OnMono AndAlso e.ColumnIndex = -1 AndAlso e.RowIndex >= 0 AndAlso Not e.Handled AndAlso Not m_RowHeaderFill.IsEmpty Then
+            Using gb As Brush = New SolidBrush(m_RowHeaderFill)
+                e.Graphics.FillRectangle(gb, e.CellBounds)
+            End Using
+            e.Paint(e.CellBounds, e.PaintParts And Not DataGridViewPaintParts.Background)
+            e.Handled = True
+        End If
         If e.ColumnIndex = -1 Then Return
         If e.Handled = False Then
             If Me.ColumnHeadersVisible AndAlso (e.PaintParts And DataGridViewPaintParts.Background) = DataGridViewPaintParts.Background Then
@@ -3176,7 +3199,12 @@ Partial Public Class SGrid
             ' Rows in the bookmark selection already got their background in OnRowPrePaint, so
             ' only the border is drawn here.
             If m_SelBookmarks.ContainsKey(DBRowNum(e.RowIndex)) = False Then
-                e.PaintBackground(e.CellBounds, cellselected)
+                ' Mono's PaintBackground ignores its selection argument and paints BackColor.
+                If s_OnMono Then
+                    e.Paint(e.CellBounds, DataGridViewPaintParts.Background Or DataGridViewPaintParts.Border Or If(cellselected, DataGridViewPaintParts.SelectionBackground, DataGridViewPaintParts.None))
+                Else
+                    e.PaintBackground(e.CellBounds, cellselected)
+                End If
             Else
                 e.Paint(e.CellBounds, DataGridViewPaintParts.Border)
             End If

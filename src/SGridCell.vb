@@ -547,8 +547,8 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
             ' the grid is locked. Cell mode has no such exception.
             ctl.ReadOnly = Not (dgv.FilterActive OrElse (Col.Locked = False AndAlso dgv.Locked = False))
             ctl.DD_ShowDDButton = Not ((IsNothing(Col.DropDown)) AndAlso (Not Col.hasValueItems OrElse Col.CheckBox))
-            ' This needs a current row. SelBookmarks is keyed by row index.
-            ctl.IsOnSelectedRow = dgv.SelBookmarks.ContainsKey(dgv.CurrentRow.Index)
+            ' This needs a current row. SelBookmarks is keyed by data row.
+            ctl.IsOnSelectedRow = dgv.SelBookmarks.ContainsKey(dgv.DBRowNum(dgv.CurrentRow.Index))
             ctl.DD_DropDown = Col.DropDown
             ctl.SE_DropTree = Col.DropTree
 

@@ -43,9 +43,9 @@ Public Class SGridColumn : Inherits DataGridViewColumn
         m_Editor.DD_DropDown = Me.DropDown
         m_Editor.SE_DropTree = Me.DropTree
 
-        ' SelBookmarks is keyed by row index, so this marks whether the edited row is among the
+        ' SelBookmarks is keyed by data row, so this marks whether the edited row is among the
         ' selected rows.
-        m_Editor.IsOnSelectedRow = sg.SelBookmarks.ContainsKey(sg.CurrentRow.Index)
+        m_Editor.IsOnSelectedRow = sg.SelBookmarks.ContainsKey(sg.DBRowNum(sg.CurrentRow.Index))
 
         If hasValueItems Then
             m_Editor.VI_ValueItems = Me.ValueItems

@@ -1688,6 +1688,8 @@ Partial Public Class SGridEditor
     Public Sub New()
 
         InitializeComponent()
+        ' Mono's InactiveCaptionText is nearly the colour of its GradientInactiveCaption.
+        If SGrid.s_OnMono Then ddControl.DefaultCellStyle.SelectionForeColor = SystemColors.ControlText
 
         ' AutoSize is off so the text box height follows its anchors, not its font.
         txTxt.AutoSize = False

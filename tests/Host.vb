@@ -94,6 +94,17 @@ Public Class GridHost
         Return style
     End Function
 
+    ''' <summary>The colour on screen at a point of the grid, once the grid has painted.</summary>
+    Public Function PixelAt(p As Point) As Integer
+        Pump()
+        Using bmp As New Bitmap(1, 1)
+            Using g As Graphics = Graphics.FromImage(bmp)
+                g.CopyFromScreen(Grid.PointToScreen(p), Point.Empty, New Size(1, 1))
+            End Using
+            Return bmp.GetPixel(0, 0).ToArgb()
+        End Using
+    End Function
+
     Public Function CellCenter(col As Integer, row As Integer) As Point
         Dim r As Rectangle = Grid.GetCellDisplayRectangle(col, row, False)
         Return New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)

@@ -44,6 +44,11 @@ Public Class JobTests
             h.Grid.ReOpen("K7")
             Assert.Equal(300, h.Grid.ApproxCount)
             Assert.Equal(7, h.Grid.CurrentCellAddress.Y)
+
+            h.Grid.MarqueeStyle = MarqueeStyleConstants.dbgHighlightCell
+            h.MoveTo(1, 2)
+            Dim cell As Rectangle = h.Grid.GetCellDisplayRectangle(1, 2, False)
+            Assert.Equal(h.Grid.BSelectedColor.ToArgb(), h.PixelAt(New Point(cell.Right - 4, cell.Y + 4)))
         End Using
     End Sub
 
@@ -158,6 +163,14 @@ Public Class JobTests
             GridHost.Key("Insert")
             Assert.Equal({10}, h.Grid.SelBookmarks.Keys.ToArray())
             Assert.Equal(12, h.Grid.CurrentCellAddress.Y)
+            Dim cell As Rectangle = h.Grid.GetCellDisplayRectangle(1, 10, False)
+            Assert.Equal(h.Grid.BSelectedColor.ToArgb(), h.PixelAt(New Point(cell.Right - 4, cell.Y + 4)))
+            Assert.Equal(h.Grid.HDRSelectedColor.ToArgb(), h.PixelAt(header(12) - New Size(h.Grid.RowHeadersWidth \ 2 - 3, 0)))
+
+            h.Grid.FilterBar = True
+            h.Grid.ColumnFooters = True
+            h.MoveTo(0, 12)
+            Assert.True(CType(h.Grid.EditingControl, SGridEditor).IsOnSelectedRow)
         End Using
     End Sub
 
