@@ -273,13 +273,20 @@ Partial Public Class SGrid
         m_NeededRow = -1
         If byUser Then
             m_RowHeight = e.Row.Height
-            m_ApplyingRowHeight = True
-            For Each r As DataGridViewRow In Rows
-                r.Height = m_RowHeight
-            Next
-            m_ApplyingRowHeight = False
+            ApplyRowHeight()
         End If
         MyBase.OnRowHeightChanged(e)
+    End Sub
+
+    ''' <summary>
+    ''' Gives all rows m_RowHeight on Mono, which asks RowHeightInfoNeeded only when a row is made.
+    ''' </summary>
+    Private Sub ApplyRowHeight()
+        m_ApplyingRowHeight = True
+        For Each r As DataGridViewRow In Rows
+            r.Height = m_RowHeight
+        Next
+        m_ApplyingRowHeight = False
     End Sub
 
     ''' <summary>
@@ -294,7 +301,8 @@ Partial Public Class SGrid
             Dim top As Integer = 0
             For Each r As DataGridViewRow In Rows
                 If r.Visible Then
-                    If top + r.Height > VerticalScrollingOffset Then Return r.Index
+                    ' Mono scrolls the frozen bar rows too; the first scrolling row is not one of them.
+                    If top + r.Height > VerticalScrollingOffset AndAlso Not r.Frozen Then Return r.Index
                     top += r.Height
                 End If
             Next
@@ -312,6 +320,52 @@ Partial Public Class SGrid
             GetType(DataGridView).GetMethod("OnVScrollBarScroll", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {VerticalScrollBar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
         End Set
     End Property
+
+    ''' <summary>
+    ''' As FirstDisplayedScrollingRowIndex: Mono only stores this value. There the column is worked
+    ''' out from the horizontal scroll offset, and a column set is scrolled to.
+    ''' </summary>
+    <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
+    Public Shadows Property FirstDisplayedScrollingColumnIndex() As Integer
+        Get
+            If Not s_OnMono Then Return MyBase.FirstDisplayedScrollingColumnIndex
+            Dim left As Integer = 0
+            For Each c As DataGridViewColumn In Columns
+                If c.Visible Then
+                    If left + c.Width > HorizontalScrollingOffset AndAlso Not c.Frozen Then Return c.Index
+                    left += c.Width
+                End If
+            Next
+            Return -1
+        End Get
+        Set(ByVal value As Integer)
+            MyBase.FirstDisplayedScrollingColumnIndex = value
+            If Not s_OnMono Then Return
+            Dim offset As Integer = ColumnsWidthBefore(value)
+            offset = Math.Max(0, Math.Min(offset, HorizontalScrollBar.Maximum - HorizontalScrollBar.LargeChange + 1))
+            HorizontalScrollBar.Value = offset
+            GetType(DataGridView).GetMethod("OnHScrollBarScroll", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {HorizontalScrollBar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Mono never works this out: there it is the part of the first scrolling column left of the
+    ''' scroll offset.
+    ''' </summary>
+    <Browsable(False)>
+    Public Shadows ReadOnly Property FirstDisplayedScrollingColumnHiddenWidth() As Integer
+        Get
+            If Not s_OnMono OrElse FirstDisplayedScrollingColumnIndex < 0 Then Return MyBase.FirstDisplayedScrollingColumnHiddenWidth
+            Return HorizontalScrollingOffset - ColumnsWidthBefore(FirstDisplayedScrollingColumnIndex)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The width of the visible columns left of a column.
+    ''' </summary>
+    Private Function ColumnsWidthBefore(ByVal column As Integer) As Integer
+        Return Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible AndAlso c.Index < column).Sum(Function(c) c.Width)
+    End Function
 #End Region
 
     Public Property CellTipsDelay() As Integer
@@ -1575,6 +1629,8 @@ Partial Public Class SGrid
             ' Rows are recreated as data rows plus bar rows plus the placeholder, then the saved
             ' scroll position and current cell are set again.
             Me.RowCount = Me.GridRowNum(m_RowCount) + If(Me.AllowUserToAddRows, 1, 0)
+            ' Mono keeps the add-new row, with its old height, through Rows.Clear.
+            If s_OnMono AndAlso Me.AllowUserToAddRows Then Rows(NewRowIndex).Height = RowHeight
             ReFreezeSpecialRows()
             If FDSRI >= 0 Then Me.FirstDisplayedScrollingRowIndex = FDSRI
             If CCCI >= 0 AndAlso CCRI >= 0 Then Me.CurrentCell = Me.Item(CCCI, CCRI)
@@ -1882,6 +1938,12 @@ Partial Public Class SGrid
                 Next
                 ' Freezing a column also freezes the columns to its left.
                 If value >= 0 Then Columns(value).Frozen = True
+                ' Mono freezes or unfreezes only the column set; .NET cascades to its left or right.
+                If s_OnMono Then
+                    For Each c As DataGridViewColumn In Columns
+                        c.Frozen = value >= 0 AndAlso c.DisplayIndex <= Columns(value).DisplayIndex
+                    Next
+                End If
             End If
         End Set
     End Property
@@ -2312,6 +2374,8 @@ Partial Public Class SGrid
         End Get
         Set(value As Integer)
             m_RowHeight = value
+            ' Mono asks RowHeightInfoNeeded only when a row is made, so the rows take the height here.
+            If s_OnMono Then ApplyRowHeight()
         End Set
     End Property
     Public ReadOnly Property SelBookmarks() As SGBookmarksCollection
@@ -3691,6 +3755,8 @@ Partial Public Class SGrid
     End Sub
     Private Sub SGrid_RowHeightChanged(sender As Object, e As DataGridViewRowEventArgs) Handles Me.RowHeightChanged
         Dim rea As SGRowEventArgs
+        ' On Mono the height the grid gives all rows after one is dragged raises no RowResize.
+        If m_ApplyingRowHeight Then Return
         rea = New SGRowEventArgs(e, GetBookmark(DBRowNum(e.Row.Index)))
         RaiseEvent RowResize(Me, rea)
     End Sub

@@ -120,12 +120,26 @@ Public Class JobTests
             Assert.Equal(20 - h.Grid.FirstRow, h.Grid.Row)
             h.Grid.FirstRow = 5
             Assert.Equal(5, h.Grid.FirstRow)
-            h.Grid.FixedCols = 0
-            Assert.Equal(0, h.Grid.FixedCols)
+            h.Grid.FixedCols = 1
+            Assert.Equal(1, h.Grid.FixedCols)
             Assert.True(h.Grid.Columns(0).Frozen)
+            h.Grid.FixedCols = -1
+            Assert.Equal(-1, h.Grid.FixedCols)
             h.Grid(3).Width = 600
+            Dim bar As HScrollBar = h.Grid.Controls.OfType(Of HScrollBar)().First()
+            h.Click(New Point(bar.Right - 8, bar.Top + 8))
+            h.Click(New Point(bar.Right - 8, bar.Top + 8))
+            Assert.True(h.Grid.LeftCol > 0)
             h.Grid.LeftCol = 2
             Assert.Equal(2, h.Grid.LeftCol)
+            Assert.Equal(180, h.Grid.HorizontalScrollingOffset)
+
+            h.Grid.FilterBar = True
+            h.Grid.ColumnFooters = True
+            h.Grid.FirstDisplayedScrollingRowIndex = 0
+            h.MoveTo(0, 4)
+            Assert.Equal(0, h.Grid.FirstRow)
+            Assert.Equal(2, h.Grid.Row)
         End Using
     End Sub
 
@@ -615,6 +629,8 @@ Public Class JobTests
     <Fact>
     Public Sub Job18_RowHeightFollowsTheFontAndTheUsersDrag()
         Using h As New GridHost(50, "A", "B")
+            h.Grid.AllowUserToAddRows = True
+            h.Grid.ReBind()
             h.Grid.FirstRow = 10
             h.MoveTo(1, 12)
             Dim before As Integer = h.Grid.RowHeight
@@ -622,15 +638,20 @@ Public Class JobTests
             GridHost.Pump()
             Assert.True(h.Grid.RowHeight > before)
             Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(30).Height)
+            Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(h.Grid.NewRowIndex).Height)
             Assert.Equal(10, h.Grid.FirstRow)
             Assert.Equal(New Point(1, 12), h.Grid.CurrentCellAddress)
+            AddHandler h.Grid.RowResize, Sub(s, e) h.Log.Add("RowResize")
             Dim header As Rectangle = h.Grid.GetCellDisplayRectangle(-1, 14, False)
             Dim p As Point = h.Grid.PointToScreen(New Point(header.X + header.Width \ 2, header.Bottom - 1))
             GridHost.Xdo("mousemove " & p.X & " " & p.Y & " mousedown 1 mousemove " & p.X & " " & (p.Y + 12) & " mouseup 1")
             GridHost.Pump(200)
+            Assert.Single(h.Log.Where(Function(l) l = "RowResize"))
             Assert.Equal(h.Grid.Rows(14).Height, h.Grid.RowHeight)
             Assert.True(h.Grid.RowHeight > before)
             Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(40).Height)
+            h.Grid.RowHeight = 30
+            Assert.Equal(30, h.Grid.Rows(5).Height)
             h.Grid.MarqueeStyle = MarqueeStyleConstants.dbgHighlightCell
             Assert.Equal(DataGridViewEditMode.EditProgrammatically, h.Grid.EditMode)
             Assert.False(h.Grid.IsCurrentCellInEditMode)
