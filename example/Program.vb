@@ -85,6 +85,13 @@ Public Class PeopleForm
         Return Nothing
     End Function
 
+    ''' <summary>A field as its column shows it: translated value items by their display value.</summary>
+    Private Function ShownText(p As Person, c As SGridColumn) As String
+        Dim value As Object = FieldValue(p, c.DataField)
+        If c.hasValueItems AndAlso c.ValueItems.Translate Then value = c.ValueItems.FindDisplayValue(value)
+        Return Convert.ToString(value)
+    End Function
+
     Private Sub SetField(p As Person, field As String, value As Object)
         Dim text As String = Convert.ToString(value)
         Select Case field
@@ -145,15 +152,16 @@ Public Class PeopleForm
 
     Private Sub Grid_UnboundAddData(sender As Object, e As SGRowEventArgs) Handles Grid.UnboundAddData
         m_NewPerson = New Person With {.Id = m_People.Max(Function(p) p.Id) + 1, .Name = "", .Status = "P", .City = "", .Area = "", .Note = ""}
-        m_People.Add(m_NewPerson)
-        m_View.Add(m_NewPerson)
         Status.Text = "New record " & m_NewPerson.Id
     End Sub
 
+    ' The new person joins the list once its row is posted.
     Private Sub Grid_AfterUpdate(sender As Object, e As SGCellEventArgs) Handles Grid.AfterUpdate
-        If m_NewPerson IsNot Nothing Then
+        If m_NewPerson IsNot Nothing AndAlso FindPerson(e.Bookmark) Is m_NewPerson Then
             Dim added As Person = m_NewPerson
             m_NewPerson = Nothing
+            m_People.Add(added)
+            m_View.Add(added)
             Grid.RefreshRow(added.Id)
             UpdateFooter()
         End If
@@ -187,7 +195,7 @@ Public Class PeopleForm
 
     Private Sub ApplyFilter()
         m_View = m_People.Where(Function(p) Grid.Columns.Cast(Of SGridColumn)().All(
-            Function(c) c.FilterText = "" OrElse Convert.ToString(FieldValue(p, c.DataField)).IndexOf(c.FilterText, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
+            Function(c) c.FilterText = "" OrElse ShownText(p, c).IndexOf(c.FilterText, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
         Grid.ApproxCount = m_View.Count
         Grid.RefreshData()
         UpdateFooter()

@@ -1720,6 +1720,9 @@ Partial Public Class SGrid
         If Me.AllowUserToAddRows = False Then Return SGridAddNewModeConstants.NoAddNew
         Dim effRowIndex As Integer
         effRowIndex = If(RowIndex < 0, CurrentCellAddress.Y, RowIndex)
+        ' Mono adds the next placeholder only when the typed row is committed; .NET adds it once the
+        ' row is changed, which leaves the changed row pending.
+        If s_OnMono AndAlso effRowIndex = NewRowIndex AndAlso effRowIndex = CurrentCellAddress.Y AndAlso (IsCurrentCellDirty OrElse m_DirtyRow = effRowIndex) Then Return SGridAddNewModeConstants.AddNewPending
         If effRowIndex = NewRowIndex Then Return SGridAddNewModeConstants.AddNewCurrent
         If effRowIndex = NewRowIndex - 1 AndAlso m_LastUserAddedRow = NewRowIndex Then Return SGridAddNewModeConstants.AddNewPending
         Return SGridAddNewModeConstants.NoAddNew
@@ -1748,6 +1751,14 @@ Partial Public Class SGrid
         ncr = rowIndex
 
 
+        ' Mono's end of edit commits the add-new row even when nothing was typed into it.
+        If s_OnMono AndAlso ncr <> NewRowIndex AndAlso CurrentCellAddress.Y = NewRowIndex AndAlso m_LastUserAddedRow = NewRowIndex AndAlso IsCurrentCellInEditMode AndAlso Not IsCurrentCellDirty AndAlso m_DirtyRow <> NewRowIndex Then
+            Dim skip As Boolean = m_SkipHackingCurrentCell
+            m_SkipHackingCurrentCell = True
+            CancelEdit()
+            m_SkipHackingCurrentCell = skip
+            m_LastUserAddedRow = -1
+        End If
         current = CurrentCellAddress.X
         If m_SkipHackingCurrentCell OrElse m_Disposing OrElse (nccol = -1 And ncr = -1) Then
             ' NeedSelectAll is on only for the duration of the base call.
@@ -2895,6 +2906,11 @@ Partial Public Class SGrid
     Public Function AddNVCancel() As Boolean
         If m_AddNewVirtual Then
             m_AddNewVirtual = False
+            ' Mono's end of edit, on removing the row, would post it: its edit is dropped first.
+            If s_OnMono Then
+                CancelEdit()
+                m_DirtyRow = -1
+            End If
             ' Removes the row AddNewVirtual appended.
             RowCount = RowCount - 1
             Return True
@@ -3498,6 +3514,7 @@ Partial Public Class SGrid
             sge = DirectCast(e.Control, SGridEditor)
             m_Editor = sge
             m_Editor.ContextMenuStrip = Me.ContextMenuStrip
+            m_Editor.inFilterBar = FilterActive
             ' Mono shows the editing control only after this event, too late for Select, and
             ' leaves the reused editor's change flag as the last edit left it.
             m_Editor.EditingControlValueChanged = False
