@@ -1761,6 +1761,9 @@ Partial Public Class SGrid
         End If
         current = CurrentCellAddress.X
         If m_SkipHackingCurrentCell OrElse m_Disposing OrElse (nccol = -1 And ncr = -1) Then
+            ' Mono cannot leave the add-new row while the edit that EditOnEnter began there is open
+            ' and the row is being removed (as when it binds on showing): that edit is dropped first.
+            If s_OnMono AndAlso ncr = -1 AndAlso CurrentCellAddress.Y = NewRowIndex AndAlso IsCurrentCellInEditMode Then CancelEdit()
             ' NeedSelectAll is on only for the duration of the base call.
             If m_Editor IsNot Nothing Then m_Editor.NeedSelectAll = True
             m_MoveToRow = ncr

@@ -16,6 +16,11 @@ Public Class GridHost
     Public Closed As Boolean
 
     Public Sub New(rowCount As Integer, ParamArray columns As String())
+        Me.New(False, rowCount, columns)
+    End Sub
+
+    ''' <summary>A host whose grid keeps or drops the add-new row, set up in a designer's order.</summary>
+    Public Sub New(allowAdding As Boolean, rowCount As Integer, ParamArray columns As String())
         For Each c As String In columns
             Grid.Columns.Add(New SGridColumn With {.DataField = c, .HeaderText = c, .Width = 90})
         Next
@@ -45,7 +50,7 @@ Public Class GridHost
         AddHandler Grid.BeforeRowColChange, Sub(s, e) Log.Add("BeforeRowColChange")
         AddHandler Grid.RowColChange, Sub(s, e) Log.Add("RowColChange")
         AddHandler Grid.SelChange, Sub(s, e) Log.Add("SelChange")
-        Grid.AllowUserToAddRows = False
+        Grid.AllowUserToAddRows = allowAdding
         Grid.MarqueeStyle = MarqueeStyleConstants.dbgFloatingEditor
         Form.Controls.Add(Grid)
         Form.Show()

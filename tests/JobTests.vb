@@ -73,6 +73,13 @@ Public Class JobTests
             Assert.False(h.Grid.DataChanged)
             Assert.Equal("new", h.Shown(0, 2))
         End Using
+        Using h As New GridHost(True, 30, "A", "B")
+            Assert.Equal("A3", h.Shown(0, 3))
+            h.MoveTo(1, 3)
+            GridHost.TypeText("typed")
+            GridHost.Key("Down")
+            Assert.Equal("typed", h.Shown(1, 3))
+        End Using
     End Sub
 
     <Fact>
