@@ -139,15 +139,16 @@ Public Class SGridEditorTextBox
 
 	''' <summary>
 	''' Mono's TextBox leaves WM_CUT, WM_CLEAR and WM_PASTE to the default window procedure, which
-	''' ignores them; the Windows edit control cuts, clears and pastes.
+	''' ignores them; the Windows edit control cuts, clears and pastes, and when read-only only
+	''' copies for WM_CUT.
 	''' </summary>
 	Protected Overrides Sub DefWndProc(ByRef m As Message)
 		If SGrid.s_OnMono AndAlso m.Msg = WM_CUT Then
-			Cut()
+			If [ReadOnly] Then Copy() Else Cut()
 		ElseIf SGrid.s_OnMono AndAlso m.Msg = WM_CLEAR Then
-			SelectedText = ""
+			If Not [ReadOnly] Then SelectedText = ""
 		ElseIf SGrid.s_OnMono AndAlso m.Msg = WM_PASTE Then
-			Paste()
+			If Not [ReadOnly] Then Paste()
 		Else
 			MyBase.DefWndProc(m)
 		End If

@@ -578,14 +578,25 @@ Partial Public Class SGrid
         ' allow cancel out of row edit
         If keyData = Keys.Escape Then Return MyBase.ProcessDialogKey(keyData)
         If keyData = Keys.Space Then Return MyBase.ProcessDialogKey(keyData)
-        Return ProcessDataGridViewKey(New System.Windows.Forms.KeyEventArgs(keyData)) OrElse MyBase.ProcessDialogKey(keyData)
+        If ProcessDataGridViewKey(New System.Windows.Forms.KeyEventArgs(keyData)) Then Return True
+        ' Mono hands the keys typed in the editor here too: the KeyDown just raised is not raised
+        ' again by the editor.
+        If s_OnMono Then m_DialogKey = keyData
+        Return MyBase.ProcessDialogKey(keyData)
     End Function
+
+    ''' <summary>
+    ''' On Mono, the key ProcessDialogKey raised KeyDown for and left to the editor.
+    ''' </summary>
+    Private m_DialogKey As Keys
     ' This is needed to prevent Alt-Back from cancelling dropdown list (MS problem)
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
         Dim b As Boolean
         ' This exact combination is reported as handled, so the base grid never sees it.
         ' SGrid_PreviewKeyDown marks the same combination as an input key.
         If keyData = ([Keys].Back Or [Keys].Alt Or [Keys].LButton Or [Keys].MButton) Then Return True
+        ' Mono hands Alt+Down to ProcessCmdKey only, never to ProcessDialogKey or ProcessKeyPreview.
+        If s_OnMono AndAlso keyData = (Keys.Alt Or Keys.Down) AndAlso EditorWantsKey(keyData) Then Return True
         b = MyBase.ProcessCmdKey(msg, keyData)
         Return b
     End Function
@@ -3674,6 +3685,9 @@ Partial Public Class SGrid
 
     ' Cell key events are passed from the editor to the grid
     Private Sub m_Editor_TX_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles m_Editor.TX_KeyDown
+        Dim raised As Boolean = e.KeyData = m_DialogKey
+        m_DialogKey = Keys.None
+        If raised Then Return
         RaiseEvent KeyDown(Me, e)
     End Sub
     Private Sub m_Editor_TX_KeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles m_Editor.TX_KeyPress

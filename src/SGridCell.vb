@@ -478,7 +478,10 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
         End If
 
         If DataGridView.EditingControl IsNot Nothing Then
+            ' Mono removes the editing control that has the focus and gives the focus to no control.
+            Dim keepKeyboard As Boolean = SGrid.s_OnMono AndAlso DataGridView.EditingControl.ContainsFocus
             MyBase.DetachEditingControl()
+            If keepKeyboard Then DataGridView.Focus()
         End If
     End Sub
 

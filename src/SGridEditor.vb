@@ -61,6 +61,7 @@ Partial Public Class SGridEditor
     Private Const EllipsisChars As String = "..."
 
     Private Const WM_MOUSEWHEEL As Integer = &H20A
+    Private Const WM_CHAR As Integer = &H102
     'Legacy Date Format
     Public Shared SystemDateFormat As String
     Private Shared m_DateSeparator As String
@@ -634,6 +635,14 @@ Partial Public Class SGridEditor
                 ElseIf seTree.Visible Then
                     m.Result = SendMessage(seTree.Handle, m.Msg, m.WParam, m.LParam)
                     m.Result = IntPtr.Zero
+                    Return
+                End If
+
+            ' Mono sends the key that starts an edit to the editing control itself; it is typed
+            ' into the text box, through the text box's key rules.
+            Case WM_CHAR
+                If SGrid.s_OnMono Then
+                    m.Result = SendMessage(txTxt.Handle, m.Msg, m.WParam, m.LParam)
                     Return
                 End If
 

@@ -72,6 +72,24 @@ Public Class JobTests
                          h.Log.Where(Function(l) Not l.Contains("RowColChange")).Distinct().ToArray())
             Assert.False(h.Grid.DataChanged)
             Assert.Equal("new", h.Shown(0, 2))
+
+            h.Grid.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
+            Dim eKeys As Integer = 0
+            AddHandler h.Grid.KeyDown, Sub(s, e) If e.KeyCode = Keys.E Then eKeys += 1
+            AddHandler h.Grid.BeforeColUpdate, Sub(s, e) e.Cancel = Convert.ToString(e.FormattedValue) = "no"
+            h.MoveTo(1, 5)
+            GridHost.TypeText("Zed")
+            Assert.Equal("Zed", h.Grid.Text)
+            Assert.Equal(1, eKeys)
+            GridHost.Key("Escape", "Down")
+            Assert.Equal(6, h.Grid.CurrentCellAddress.Y)
+            GridHost.TypeText("no")
+            GridHost.Key("Tab", "Down")
+            Assert.Equal(7, h.Grid.CurrentCellAddress.Y)
+            GridHost.TypeText("x")
+            h.Grid.DataChanged = False
+            GridHost.Key("Down")
+            Assert.Equal(8, h.Grid.CurrentCellAddress.Y)
         End Using
         Using h As New GridHost(True, 30, "A", "B")
             Assert.Equal("A3", h.Shown(0, 3))
@@ -476,6 +494,10 @@ Public Class JobTests
             GridHost.Key("F4")
             Assert.True(h.Grid.IsDropDownVisible)
             GridHost.Key("Escape")
+            h.MoveTo(1, 4)
+            GridHost.Key("alt+Down")
+            Assert.True(h.Grid.IsDropDownVisible)
+            GridHost.Key("Escape")
             h.Grid(1).AllowAutoDrop = True
             h.Grid(1).ForceAutoDrop = True
             h.MoveTo(1, 3)
@@ -697,6 +719,15 @@ Public Class JobTests
             h.MoveTo(1, 0)
             GridHost.Key("ctrl+a", "ctrl+x")
             Assert.Equal("", h.Grid.Text)
+            h.Grid(1).Locked = True
+            h.MoveTo(1, 1)
+            GridHost.Key("ctrl+v", "ctrl+a", "ctrl+x")
+            Assert.Equal("B1", h.Grid.Text)
+            h.Grid(1).Locked = False
+            AddHandler h.Grid.BeforeColEdit, Sub(s, e) e.Cancel = True
+            h.MoveTo(1, 2)
+            GridHost.Key("ctrl+v", "ctrl+v", "ctrl+a", "ctrl+x")
+            Assert.Equal("B2", h.Grid.Text)
             Dim box As SGridEditorTextBox = h.Grid.EditingControl.Controls.OfType(Of SGridEditorTextBox)().First()
             box.SetInternalMargins(New Margins With {.Left = 4, .Right = 2})
             box.SetInternalMargins(3)
