@@ -315,11 +315,18 @@ Partial Public Class SGrid
             For i As Integer = 0 To value - 1
                 If Rows(i).Visible Then offset += Rows(i).Height
             Next
-            offset = Math.Max(0, Math.Min(offset, VerticalScrollBar.Maximum - VerticalScrollBar.LargeChange + 1))
-            VerticalScrollBar.Value = offset
-            GetType(DataGridView).GetMethod("OnVScrollBarScroll", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {VerticalScrollBar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
+            MonoScroll(VerticalScrollBar, "OnVScrollBarScroll", offset)
         End Set
     End Property
+
+    ''' <summary>
+    ''' Scrolls to an offset through Mono's own scroll handling, as its mouse wheel does.
+    ''' </summary>
+    Private Sub MonoScroll(ByVal bar As ScrollBar, ByVal handler As String, ByVal offset As Integer)
+        offset = Math.Max(0, Math.Min(offset, bar.Maximum - bar.LargeChange + 1))
+        bar.Value = offset
+        GetType(DataGridView).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {bar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
+    End Sub
 
     ''' <summary>
     ''' As FirstDisplayedScrollingRowIndex: Mono only stores this value. There the column is worked
@@ -341,10 +348,7 @@ Partial Public Class SGrid
         Set(ByVal value As Integer)
             MyBase.FirstDisplayedScrollingColumnIndex = value
             If Not s_OnMono Then Return
-            Dim offset As Integer = ColumnsWidthBefore(value)
-            offset = Math.Max(0, Math.Min(offset, HorizontalScrollBar.Maximum - HorizontalScrollBar.LargeChange + 1))
-            HorizontalScrollBar.Value = offset
-            GetType(DataGridView).GetMethod("OnHScrollBarScroll", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Me, New Object() {HorizontalScrollBar, New ScrollEventArgs(ScrollEventType.ThumbPosition, offset)})
+            MonoScroll(HorizontalScrollBar, "OnHScrollBarScroll", ColumnsWidthBefore(value))
         End Set
     End Property
 
