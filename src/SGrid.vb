@@ -1584,7 +1584,7 @@ Partial Public Class SGrid
     ''' </summary>
     Private Function VisibleColumnsWidth() As Integer
         If Not s_OnMono Then Return Columns.GetColumnsWidth(DataGridViewElementStates.Visible)
-        Return Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width)
+        Return ColumnsWidthBefore(Columns.Count)
     End Function
     Protected Overrides Sub OnRowPostPaint(ByVal e As System.Windows.Forms.DataGridViewRowPostPaintEventArgs)
         Dim myPen As Pen
