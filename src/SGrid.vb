@@ -279,12 +279,12 @@ Partial Public Class SGrid
     End Sub
 
     ''' <summary>
-    ''' Gives all rows m_RowHeight on Mono, which asks RowHeightInfoNeeded only when a row is made.
+    ''' Gives all rows RowHeight on Mono, which asks RowHeightInfoNeeded only when a row is made.
     ''' </summary>
     Private Sub ApplyRowHeight()
         m_ApplyingRowHeight = True
         For Each r As DataGridViewRow In Rows
-            r.Height = m_RowHeight
+            r.Height = RowHeight
         Next
         m_ApplyingRowHeight = False
     End Sub
@@ -808,7 +808,10 @@ Partial Public Class SGrid
         step1 = 2
         ' This raises the shadowed KeyDown, so SGrid_KeyDown and user handlers see the key before
         ' any navigation. Setting Handled or SuppressKeyPress ends processing with True.
-        RaiseEvent KeyDown(Me, e)
+        ' Mono's OnKeyDown brings here again the key that ProcessDialogKey raised KeyDown for.
+        Dim raised As Boolean = s_OnMono AndAlso e.KeyData = m_DialogKey
+        m_DialogKey = Keys.None
+        If Not raised Then RaiseEvent KeyDown(Me, e)
         step1 = 3
         If e.Handled Then Return True
         step1 = 4

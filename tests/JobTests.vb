@@ -669,6 +669,11 @@ Public Class JobTests
             h.MoveTo(1, 25)
             GridHost.ClickScreen(h.Grid.PointToScreen(h.CellCenter(1, 25)), repeat:=2)
             Assert.Contains("DblClick K25", h.Log)
+            h.Grid.EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
+            h.MoveTo(0, 26)
+            GridHost.TypeText("z")
+            Assert.Equal("z", h.Grid.Text)
+            Assert.Single(h.Log.Where(Function(l) l = "KeyDown Z"))
         End Using
     End Sub
 
@@ -677,6 +682,9 @@ Public Class JobTests
         Using h As New GridHost(50, "A", "B")
             h.Grid.AllowUserToAddRows = True
             h.Grid.ReBind()
+            h.Grid.RowHeight = 30
+            h.Grid.RowHeight = 0
+            Assert.Equal(h.Grid.RowHeight, h.Grid.Rows(5).Height)
             h.Grid.FirstRow = 10
             h.MoveTo(1, 12)
             Dim before As Integer = h.Grid.RowHeight
