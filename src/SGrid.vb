@@ -590,7 +590,7 @@ Partial Public Class SGrid
     End Function
 
     ''' <summary>
-    ''' On Mono, the key ProcessDialogKey raised KeyDown for and left to the editor.
+    ''' On Mono, the key ProcessDialogKey raised KeyDown for and left to the editor or the grid.
     ''' </summary>
     Private m_DialogKey As Keys
     ' This is needed to prevent Alt-Back from cancelling dropdown list (MS problem)
