@@ -1327,7 +1327,7 @@ Partial Public Class SGrid
             ' Both flags stop the overrides from raising BeforeRowColChange, RowColChange and
             ' BeforeColUpdate again for a move already validated and announced above. An
             ' out-of-range target leaves the cell unchanged, and exceptions from setting
-            ' CurrentCell are dropped.
+            ' CurrentCell are dropped after the flags are cleared.
             m_SkipHackingCurrentCell = True
             step1 = 207
             If ke.NewRowIndex >= 0 AndAlso ke.NewRowIndex < Me.RowCount AndAlso ke.NewColIndex >= 0 AndAlso ke.NewColIndex < Me.ColumnCount Then
@@ -1342,6 +1342,7 @@ Partial Public Class SGrid
                     step1 = 212
                 Catch ex
                     step1 = 213
+                    m_SkipCellValidating = False
                     step1 = 214
                 End Try
                 step1 = 215
@@ -1849,7 +1850,7 @@ Partial Public Class SGrid
                         nccol = FindNextColIndex(columnIndex)
                         If nccol = -1 Then
                             If ncr < RowCount - 1 Then
-                                nccol = FindNextColIndex(0)
+                                nccol = FindNextColIndex(-1)
                                 If nccol <> -1 Then
                                     ncr = ncr + 1
                                 End If
@@ -1963,7 +1964,7 @@ Partial Public Class SGrid
             Return maxidx
         End Get
         Set(value As Integer)
-            If ColumnCount >= value Then
+            If ColumnCount > value Then
                 For Each c As DataGridViewColumn In Columns
                     c.Frozen = False
                     If c.Visible Then Exit For
@@ -2778,7 +2779,7 @@ Partial Public Class SGrid
         Me.Col = 0
         RowNum = GetRowNum(BKM)
         samecell = False
-        If RowNum > -1 AndAlso GridRowNum(RowNum) < m_RowCount AndAlso CurrentCellAddress.X > -1 Then
+        If RowNum > -1 AndAlso RowNum < m_RowCount AndAlso CurrentCellAddress.X > -1 Then
             If CurrentCellAddress.Y = GridRowNum(RowNum) Then samecell = True
             Me.CurrentCell = Me.Item(CurrentCellAddress.X, GridRowNum(RowNum))
         ElseIf CurrentCellAddress.X > -1 AndAlso RowCount > 0 Then

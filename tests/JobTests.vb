@@ -97,6 +97,15 @@ Public Class JobTests
             GridHost.TypeText("typed")
             GridHost.Key("Down")
             Assert.Equal("typed", h.Shown(1, 3))
+            Dim throwOnce As Boolean = True
+            AddHandler h.Grid.CellEnter, Sub(s, e)
+                                             If throwOnce Then throwOnce = False : Throw New InvalidOperationException("host")
+                                         End Sub
+            GridHost.Key("Down")
+            h.Log.Clear()
+            GridHost.TypeText("v")
+            GridHost.Key("Down")
+            Assert.Contains("BeforeColUpdate v", h.Log)
         End Using
     End Sub
 
@@ -149,6 +158,8 @@ Public Class JobTests
             Assert.Equal(1, h.Grid.FixedCols)
             Assert.True(h.Grid.Columns(0).Frozen)
             h.Grid.FixedCols = -1
+            Assert.Equal(-1, h.Grid.FixedCols)
+            h.Grid.FixedCols = 4
             Assert.Equal(-1, h.Grid.FixedCols)
             h.Grid(3).Width = 600
             Dim bar As HScrollBar = h.Grid.Controls.OfType(Of HScrollBar)().First()
