@@ -340,14 +340,14 @@ Public Class SGridStyle
         Get
             If m_Attributes.ContainsKey("Font_Bold") Then
                 Return m_Attributes("Font_Bold")
+            ElseIf m_Attributes.ContainsKey("Font") Then
+                Return CType(m_Attributes("Font"), System.Drawing.Font).Bold
             ElseIf m_Parent <> "" AndAlso m_Container(m_Parent).hasAttribute("Font_Bold") Then
                 Return m_Container(m_Parent).Font_Bold
             ElseIf m_ParentStyle IsNot Nothing Then
                 Return m_ParentStyle.Font_Bold
             ElseIf m_Parent <> "" Then
                 Return m_Container(m_Parent).Font_Bold
-            ElseIf m_Attributes.ContainsKey("Font") Then
-                Return CType(m_Attributes("Font"), System.Drawing.Font).Bold
             Else
                 Return SystemFonts.DefaultFont.Bold
             End If
@@ -364,14 +364,14 @@ Public Class SGridStyle
         Get
             If m_Attributes.ContainsKey("Font_Italic") Then
                 Return m_Attributes("Font_Italic")
+            ElseIf m_Attributes.ContainsKey("Font") Then
+                Return CType(m_Attributes("Font"), System.Drawing.Font).Italic
             ElseIf m_Parent <> "" AndAlso m_Container(m_Parent).hasAttribute("Font_Italic") Then
                 Return m_Container(m_Parent).Font_Italic
             ElseIf m_ParentStyle IsNot Nothing Then
                 Return m_ParentStyle.Font_Italic
             ElseIf m_Parent <> "" Then
                 Return m_Container(m_Parent).Font_Italic
-            ElseIf m_Attributes.ContainsKey("Font") Then
-                Return CType(m_Attributes("Font"), System.Drawing.Font).Italic
             Else
                 Return SystemFonts.DefaultFont.Italic
             End If
@@ -388,14 +388,14 @@ Public Class SGridStyle
         Get
             If m_Attributes.ContainsKey("Font_Size") Then
                 Return CSng(m_Attributes("Font_Size"))
+            ElseIf m_Attributes.ContainsKey("Font") Then
+                Return CType(m_Attributes("Font"), System.Drawing.Font).Size
             ElseIf m_Parent <> "" AndAlso m_Container(m_Parent).hasAttribute("Font_Size") Then
                 Return m_Container(m_Parent).Font_Size
             ElseIf m_ParentStyle IsNot Nothing Then
                 Return m_ParentStyle.Font_Size
             ElseIf m_Parent <> "" Then
                 Return m_Container(m_Parent).Font_Size
-            ElseIf m_Attributes.ContainsKey("Font") Then
-                Return CType(m_Attributes("Font"), System.Drawing.Font).Size
             Else
                 Return SystemFonts.DefaultFont.Size
             End If
@@ -412,14 +412,14 @@ Public Class SGridStyle
         Get
             If m_Attributes.ContainsKey("Font_Strikethrough") Then
                 Return m_Attributes("Font_Strikethrough")
+            ElseIf m_Attributes.ContainsKey("Font") Then
+                Return CType(m_Attributes("Font"), System.Drawing.Font).Strikeout
             ElseIf m_Parent <> "" AndAlso m_Container(m_Parent).hasAttribute("Font_Strikethrough") Then
                 Return m_Container(m_Parent).Font_Strikethrough
             ElseIf m_ParentStyle IsNot Nothing Then
                 Return m_ParentStyle.Font_Strikethrough
             ElseIf m_Parent <> "" Then
                 Return m_Container(m_Parent).Font_Strikethrough
-            ElseIf m_Attributes.ContainsKey("Font") Then
-                Return CType(m_Attributes("Font"), System.Drawing.Font).Strikeout
             Else
                 Return SystemFonts.DefaultFont.Strikeout
             End If
@@ -436,14 +436,14 @@ Public Class SGridStyle
         Get
             If m_Attributes.ContainsKey("Font_Name") Then
                 Return m_Attributes("Font_Name")
+            ElseIf m_Attributes.ContainsKey("Font") Then
+                Return CType(m_Attributes("Font"), System.Drawing.Font).Name
             ElseIf m_Parent <> "" AndAlso m_Container(m_Parent).hasAttribute("Font_Name") Then
                 Return m_Container(m_Parent).Font_Name
             ElseIf m_ParentStyle IsNot Nothing Then
                 Return m_ParentStyle.Font_Name
             ElseIf m_Parent <> "" Then
                 Return m_Container(m_Parent).Font_Name
-            ElseIf m_Attributes.ContainsKey("Font") Then
-                Return CType(m_Attributes("Font"), System.Drawing.Font).Name
             Else
                 Return SystemFonts.DefaultFont.Name
             End If

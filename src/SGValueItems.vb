@@ -132,7 +132,7 @@ Public Class SGValueItems
 						End If
 					End If
 
-					If VI.Value.Equals(Value) Then
+					If Object.Equals(VI.Value, Value) Then
 						Return VI.DisplayValue
 					End If
 				Else
@@ -168,7 +168,7 @@ Public Class SGValueItems
 						End If
 					End If
 
-					If VI.DisplayValue.Equals(DisplayValue) Then
+					If Object.Equals(VI.DisplayValue, DisplayValue) Then
 						Return VI.Value
 					End If
 				Else

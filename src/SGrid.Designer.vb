@@ -1,6 +1,7 @@
 Partial Public Class SGrid
     Protected Overrides Sub Dispose(disposing As Boolean)
         m_Disposing = True
+        If disposing AndAlso components IsNot Nothing Then components.Dispose()
         MyBase.Dispose(disposing)
     End Sub
 

@@ -55,6 +55,7 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
         m_Editor.AllowComboEdit = AllowComboEdit
         m_Editor.AutoCompletion = AutoCompletion
         m_Editor.AutoDropDown = AutoDropDown
+        m_Editor.CheckBox = CheckBox
         m_Editor.DateFormat = DateFormat
     End Sub
 

@@ -75,9 +75,8 @@ Public Class SGridColumn : Inherits DataGridViewColumn
             Return MyBase.CellTemplate
         End Get
         Set
-            ' A null template passes. Any other template must be of type SGridCell or of a type
-            ' SGridCell derives from.
-            If (Value IsNot Nothing) AndAlso Not Value.[GetType]().IsAssignableFrom(GetType(SGridCell)) Then
+            ' A null template passes. Any other template must be an SGridCell or derive from it.
+            If (Value IsNot Nothing) AndAlso Not GetType(SGridCell).IsAssignableFrom(Value.[GetType]()) Then
                 Throw New InvalidCastException("Must be a SGridCell")
             End If
             MyBase.CellTemplate = Value
