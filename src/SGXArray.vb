@@ -52,28 +52,19 @@ Public Class SGXArray
     Public Property Value(ByVal Row As Integer, ByVal Col As Integer) As System.Object
         Get
 
-            Dim Stage As Integer = 1
             Value = Nothing
 
-            Stage = 2
-
             Try
-
-                Stage = 3
 
                 ' A read outside the bounds returns Nothing instead of throwing. The first index
                 ' is the column.
                 If m_Data.GetUpperBound(0) >= Col AndAlso m_Data.GetUpperBound(1) >= Row Then
-                    Stage = 4
                     Value = m_Data.GetValue(Col, Row)
                     Exit Property
                 End If
 
-                Stage = 6
-
             Catch
 
-                Stage = 7
                 Value = Nothing
 
             End Try
@@ -81,15 +72,11 @@ Public Class SGXArray
 
         End Get
         Set(ByVal value As System.Object)
-            Dim stage = 9
             ' SetValue's exception is caught, so a write outside the current bounds is dropped
             ' silently. Call ReDimArray first.
             Try
-                stage = 10
                 m_Data.SetValue(value, Col, Row)
-                stage = 11
             Catch
-                stage = 12
             End Try
 
         End Set
@@ -98,22 +85,17 @@ Public Class SGXArray
     Friend Property Style(ByVal Row As Integer, ByVal Col As Integer) As SGridStyle
         Get
 
-            Dim Stage As Integer = 1
             Try
 
-                Stage = 2
                 If m_Styles.GetUpperBound(0) >= Col AndAlso m_Styles.GetUpperBound(1) >= Row Then
-                    Stage = 3
                     Style = m_Styles(Col, Row)
                     Exit Property
                 Else
-                    Stage = 5
                     Style = Nothing
                     Exit Property
                 End If
             Catch
 
-                Stage = 8
                 Style = Nothing
 
             End Try
@@ -121,18 +103,11 @@ Public Class SGXArray
         End Get
         Set(ByVal value As SGridStyle)
 
-            Dim stage = 10
             Try
-                stage = 11
                 If m_Styles.GetUpperBound(0) >= Col AndAlso m_Styles.GetUpperBound(1) >= Row Then
-                    stage = 12
                     m_Styles(Col, Row) = value
-                    stage = 13
                 End If
-                stage = 14
             Catch
-
-                stage = 15
 
             End Try
 
@@ -143,16 +118,13 @@ Public Class SGXArray
     Friend Property RowStyle(ByVal Row As Integer) As SGridStyle
         Get
 
-            Dim Stage As Integer = 1
             Try
 
-                Stage = 2
                 ' A negative Row throws inside the Try and also yields Nothing.
                 RowStyle = If(Row < m_RowStyles.Count, m_RowStyles(Row), Nothing)
 
             Catch
 
-                Stage = 4
                 RowStyle = Nothing
 
             End Try
@@ -160,21 +132,13 @@ Public Class SGXArray
         End Get
         Set(ByVal value As SGridStyle)
 
-            Dim Stage As Integer = 6
             Try
 
-                Stage = 7
                 If Row < m_RowStyles.Count() Then
-                    Stage = 8
                     m_RowStyles.SetValue(value, Row)
-                    Stage = 9
                 End If
 
-                Stage = 10
-
             Catch
-
-                Stage = 11
 
             End Try
 

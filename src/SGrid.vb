@@ -803,79 +803,51 @@ Partial Public Class SGrid
         Dim rve As DataGridViewCellCancelEventArgs
         Dim cce As SGCellCancelEventArgs
         Dim ex As Exception
-        Dim step1 As Int32 = 1
         If m_Disposing Then Return True
-        step1 = 2
         ' This raises the shadowed KeyDown, so SGrid_KeyDown and user handlers see the key before
         ' any navigation. Setting Handled or SuppressKeyPress ends processing with True.
         ' Mono's OnKeyDown brings here again the key that ProcessDialogKey raised KeyDown for.
         Dim raised As Boolean = s_OnMono AndAlso e.KeyData = m_DialogKey
         m_DialogKey = Keys.None
         If Not raised Then RaiseEvent KeyDown(Me, e)
-        step1 = 3
         If e.Handled Then Return True
-        step1 = 4
         If e.SuppressKeyPress Then Return True
-        step1 = 5
         ke = New SGInternalKeyEventArgs(e.KeyData)
-        step1 = 6
         ke.RowIndex = CurrentCellAddress.Y
-        step1 = 7
         ke.ColIndex = CurrentCellAddress.X
-        step1 = 8
         ' The target starts equal to the current cell. The helpers change it only when a move is
         ' possible, and "no move" is detected by comparing the two.
         ke.NewRowIndex = ke.RowIndex
-        step1 = 9
         ke.NewColIndex = ke.ColIndex
 
-        step1 = 10
         ' Full-row selection and Alt combinations use the base grid's key handling unchanged, with
         ' no SelChange or RowColChange raised from here.
         If Me.SelectionMode = DataGridViewSelectionMode.FullRowSelect Then
-            step1 = 11
             Return MyBase.ProcessDataGridViewKey(e)
         End If
 
 
         If e.Alt Then
-            step1 = 13
             Return MyBase.ProcessDataGridViewKey(e)
         End If
-        If e.Control Then
-            step1 = 15
-        End If
-
         moveneeded = False
         moveafterstandardprocessing = False
-        step1 = 16
         Select Case e.KeyCode ' here it is guaranteed that no Alt combination is included
             Case Keys.Tab  ' cannot verify if action is really allowed (no preceding BeforeColUpdate or BeforeDelete)
-                step1 = 17
                 ' Tab clears any bookmark selection before moving. With StandardTab set, handled
                 ' stays False and the key is left to the base grid.
                 If m_SelBookmarks.Count > 0 Then
-                    step1 = 18
                     m_SelBookmarks.Clear()
-                    step1 = 19
                     RaiseEvent SelChange(Me, EventArgs.Empty)
-                    step1 = 20
                     Me.Invalidate()
-                    step1 = 21
                 End If
 
-                step1 = 22
                 If StandardTab = False Then
-                    step1 = 23
                     moveneeded = PreProcessTabEnterKey(ke)
-                    step1 = 24
                     handled = True
-                    step1 = 25
                     moveafterstandardprocessing = True
-                    step1 = 26
                 End If
             Case Keys.Up
-                step1 = 27
                 ' Shift+Up grows or shrinks the bookmark selection by one row; currentRow is the
                 ' data row index. If the row above is already selected, leaving the current row
                 ' shrinks the selection; otherwise the row above is added. At data row 0 selcount
@@ -885,74 +857,42 @@ Partial Public Class SGrid
                     currentRow = DBRowNum(CurrentCellAddress.Y)
                     selremove = m_SelBookmarks.ContainsKey(currentRow - 1)
                     selinclude = m_SelBookmarks.ContainsKey(currentRow)
-                    step1 = 28
                     ' The cell moves only when the selection touches the current row (or the
                     ' current row equals NewRowIndex) and there is a row above.
                     selcount = (selremove Or selinclude Or (currentRow = NewRowIndex)) And (currentRow > 0)
-                    step1 = 29
                     If currentRow >= 0 Then
-                        step1 = 30
                         If selinclude = False And currentRow <> NewRowIndex Then m_SelBookmarks.Add(currentRow)
-                        step1 = 31
                         If selcount Then
-                            step1 = 32
                             If selinclude Then
-                                step1 = 33
                                 If selremove Then
-                                    step1 = 34
                                     m_SelBookmarks.Remove(currentRow)
-                                    step1 = 35
                                 Else
-                                    step1 = 36
                                     m_SelBookmarks.Add(currentRow - 1)
-                                    step1 = 37
                                 End If
-                                step1 = 38
                             ElseIf currentRow = NewRowIndex Then
-                                step1 = 39
                                 If selremove = False Then
-                                    step1 = 40
                                     m_SelBookmarks.Add(currentRow - 1)
-                                    step1 = 41
                                 End If
-                                step1 = 42
                             End If
-                            step1 = 43
                         Else
-                            step1 = 44
                             If selinclude Then m_SelBookmarks.Remove(currentRow)
-                            step1 = 45
                         End If
-                        step1 = 46
                         RaiseEvent SelChange(Me, EventArgs.Empty)
-                        step1 = 47
                         If selcount Then
-                            step1 = 48
                             moveneeded = PreProcessUpKey(ke)
-                            step1 = 49
                             handled = True
-                            step1 = 50
                             moveafterstandardprocessing = True
-                            step1 = 51
                         Else
-                            step1 = 52
                             Return True
 
                         End If
-                        step1 = 54
                     End If
-                    step1 = 55
                 Else
-                    step1 = 56
                     moveneeded = PreProcessUpKey(ke)
-                    step1 = 57
                     handled = True
-                    step1 = 58
                     moveafterstandardprocessing = True
-                    step1 = 59
                 End If
             Case Keys.Down
-                step1 = 60
                 ' Mirror of Shift+Up. selcount also needs a data row below. Example: with
                 ' AllowUserToAddRows and NewRowIndex 12, the current grid row must be below 11, so
                 ' the last data row is only toggled.
@@ -965,165 +905,98 @@ Partial Public Class SGrid
                     Else
                         selcount = False
                     End If
-                    step1 = 61
                     If currentRow >= 0 Then
-                        step1 = 62
                         If selinclude = False Then m_SelBookmarks.Add(currentRow)
-                        step1 = 63
                         If selcount Then
-                            step1 = 64
                             If selinclude Then
-                                step1 = 65
                                 If selremove Then
-                                    step1 = 66
                                     m_SelBookmarks.Remove(currentRow)
-                                    step1 = 67
                                 Else
-                                    step1 = 68
                                     m_SelBookmarks.Add(currentRow + 1)
-                                    step1 = 69
                                 End If
-                                step1 = 70
                             End If
-                            step1 = 71
                         Else
-                            step1 = 72
                             If selinclude Then m_SelBookmarks.Remove(currentRow)
-                            step1 = 73
                         End If
-                        step1 = 74
                         RaiseEvent SelChange(Me, EventArgs.Empty)
-                        step1 = 75
                         If selcount Then
-                            step1 = 76
                             moveneeded = PreProcessDownKey(ke)
-                            step1 = 77
                             handled = True
-                            step1 = 78
                             moveafterstandardprocessing = True
-                            step1 = 79
                         Else
-                            step1 = 80
                             Return True
                         End If
-                        step1 = 82
                     End If
-                    step1 = 83
                 Else
-                    step1 = 84
                     moveneeded = PreProcessDownKey(ke)
-                    step1 = 85
                     handled = True
-                    step1 = 86
                     moveafterstandardprocessing = True
-                    step1 = 87
                 End If
             ' Both Page helpers return False, so paging is done by the base grid on the no-move
             ' path. RowColChange is still raised there because handled is True.
             Case Keys.PageDown
-                step1 = 88
                 moveneeded = PreProcessNextKey(ke)
-                step1 = 89
                 handled = True
-                step1 = 90
                 moveafterstandardprocessing = True
             Case Keys.PageUp
-                step1 = 91
                 moveneeded = PreProcessPriorKey(ke)
-                step1 = 92
                 handled = True
-                step1 = 93
                 moveafterstandardprocessing = True
             Case Keys.Left
-                step1 = 94
                 moveneeded = PreProcessLeftKey(ke)
-                step1 = 95
                 ' When the first cell has no previous cell, True is returned and the key is
                 ' swallowed, so the base grid does not move either.
                 If moveneeded = False Then
-                    step1 = 96
                     Return True
                 End If
-                step1 = 98
                 handled = True
-                step1 = 99
                 moveafterstandardprocessing = True
             Case Keys.Right
-                step1 = 100
                 moveneeded = PreProcessRightKey(ke)
-                step1 = 101
                 ' When the last cell has no next cell, True is returned and the key is swallowed.
                 If moveneeded = False Then
-                    step1 = 102
                     Return True
                 End If
-                step1 = 104
                 handled = True
-                step1 = 105
                 moveafterstandardprocessing = True
             ' F2 and the cases below with no body reach the base grid with handled False, so no
             ' BeforeRowColChange or RowColChange is raised from here for them.
             Case Keys.F2
             Case Keys.Home
-                step1 = 106
                 moveneeded = PreProcessHomeKey(ke)
-                step1 = 107
                 handled = True
-                step1 = 108
                 moveafterstandardprocessing = True
             Case Keys.End
-                step1 = 110
                 moveneeded = PreProcessEndKey(ke)
-                step1 = 111
                 handled = True
-                step1 = 112
                 moveafterstandardprocessing = True
             ' Enter always moves like Tab, whatever StandardTab is, after clearing the bookmark
             ' selection.
             Case Keys.Enter  'process this as Tab
-                step1 = 113
                 If m_SelBookmarks.Count > 0 Then
-                    step1 = 114
                     m_SelBookmarks.Clear()
-                    step1 = 115
                     RaiseEvent SelChange(Me, EventArgs.Empty)
-                    step1 = 116
                     Me.Invalidate()
-                    step1 = 117
                 End If
 
-                step1 = 118
                 moveneeded = PreProcessTabEnterKey(ke)
-                step1 = 119
                 If moveneeded = False AndAlso IsDropDownVisible AndAlso m_Editor IsNot Nothing Then
-                    step1 = 120
                     m_Editor.ForceDropDownClose(True)
-                    step1 = 121
                 End If
-                step1 = 122
                 handled = True
-                step1 = 123
                 moveafterstandardprocessing = True
             Case Keys.Delete ' pass to Editor
-                step1 = 109
                 moveafterstandardprocessing = True
             Case Keys.Escape
-                step1 = 124
                 ' The first Escape only clears a bookmark selection on an unchanged row. Otherwise
                 ' the key goes to the base grid as a cancel, and its effect is checked afterwards.
                 If (IsCurrentRowDirty = False) AndAlso (m_SelBookmarks.Count > 0) Then
-                    step1 = 125
                     m_SelBookmarks.Clear()
-                    step1 = 126
                     RaiseEvent SelChange(Me, EventArgs.Empty)
-                    step1 = 127
                     Me.Invalidate()
-                    step1 = 128
                     Return True
                 Else
-                    step1 = 130
                     cancelchange = True
-                    step1 = 131
                     moveafterstandardprocessing = True
                 End If
             Case Keys.NumPad0 ' pass to Editor
@@ -1132,44 +1005,28 @@ Partial Public Class SGrid
             Case Keys.C
 
             Case Keys.Insert
-                step1 = 132
                 ' Insert toggles the current data row in the bookmark selection and then moves
                 ' down, so repeated presses mark consecutive rows.
                 If AllowRowSelect AndAlso e.Modifiers = Keys.None AndAlso IsCurrentRowDirty = False Then
                     currentRow = DBRowNum(CurrentCellAddress.Y)
-                    step1 = 133
                     If currentRow >= 0 Then
-                        step1 = 134
                         If m_SelBookmarks.ContainsKey(currentRow) Then
-                            step1 = 135
                             m_SelBookmarks.Remove(currentRow)
-                            step1 = 136
                         Else
-                            step1 = 137
                             m_SelBookmarks.Add(currentRow)
-                            step1 = 138
                         End If
-                        step1 = 139
 
                         RaiseEvent SelChange(Me, EventArgs.Empty)
-                        step1 = 140
                         moveneeded = PreProcessDownKey(ke)
-                        step1 = 141
                         handled = True
-                        step1 = 142
                         moveafterstandardprocessing = True
-                        step1 = 143
                     End If
-                    step1 = 144
                 Else
                     ' if in filterbar, let Me.Editor handle insert/delete keys for clipboard operations
                 End If
             Case Keys.Space
-                step1 = 145
         End Select
-        step1 = 146
         If handled Then
-            step1 = 147
             ' This runs the validation the base grid would run on leaving the cell, because the
             ' move below sets CurrentCell with m_SkipCellValidating on. A cancelled validation
             ' discards the edit and swallows the key.
@@ -1183,178 +1040,110 @@ Partial Public Class SGrid
                     args(1) = CurrentCellAddress.Y
                     args(2) = CurrentCell.GetEditedFormattedValue(CurrentCellAddress.Y, DataGridViewDataErrorContexts.Commit)
                     cve = DirectCast(CVEACons.Invoke(args), System.Windows.Forms.DataGridViewCellValidatingEventArgs)
-                    step1 = 148
                     MyBase.OnCellValidating(cve)
-                    step1 = 149
                     If cve.Cancel Then
-                        step1 = 150
                         CancelEdit()
-                        step1 = 151
                         Return True
                     End If
-                    step1 = 153
                     CommitEdit(DataGridViewDataErrorContexts.Commit)
-                    step1 = 154
                     MyBase.OnCellValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
-                    step1 = 155
                 End With
             End If
-            step1 = 156
 
             ' Row validation runs only when the move leaves the row. A cancel keeps the cell where
             ' it is, with the row still in edit.
             If moveneeded AndAlso IsCurrentRowDirty AndAlso ke.RowIndex <> ke.NewRowIndex Then
-                step1 = 157
                 rve = New DataGridViewCellCancelEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y)
-                step1 = 158
                 MyBase.OnRowValidating(rve)
-                step1 = 159
                 If rve.Cancel Then
-                    step1 = 160
                     ' there is no programmatic method for canceling row editing
                     Return True
                 End If
-                step1 = 162
                 Me.OnRowValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
-                step1 = 163
             End If
-            step1 = 164
             ' Handlers can veto the move. m_RowColChangeLast* keep the cell being left for the
             ' RowColChange that follows.
             cce = New SGCellCancelEventArgs(ke.ColIndex, ke.RowIndex, GetBookmark(DBRowNum(ke.RowIndex)))
-            step1 = 165
             m_RowColChangeLastCol = ke.ColIndex
-            step1 = 166
             m_RowColChangeLastRow = ke.RowIndex
-            step1 = 167
             RaiseEvent BeforeRowColChange(Me, cce)
-            step1 = 168
             If cce.Cancel Then Return True
-            step1 = 169
         End If
-        step1 = 170
         ' No precomputed move, so the base grid handles the key. m_SkipHackingCurrentCell makes
         ' the override pass any resulting cell change straight through. RowColChange is then
         ' raised here once, for the cell the base grid ended on.
         If moveneeded = False Then
             ' set SkipHacking=True and next Me.CurrentCell change does not change anything
-            step1 = 171
             m_SkipHackingCurrentCell = True
-            step1 = 172
             dataupdated = DataChanged
             currentRow = 0
             clearsel = False
-            step1 = 173
             If cancelchange Then
-                step1 = 174
                 ' The row count before Escape is kept so that removal of the add-new row can be
                 ' detected afterwards.
                 currentRow = RowCount  ' store before event
-                step1 = 175
             End If
-            step1 = 176
             basehandled = MyBase.ProcessDataGridViewKey(e)
-            step1 = 177
             If basehandled Then
                 ' Escape on the add-new placeholder is reported to the caller as not handled.
                 If NewRowIndex = CurrentCellAddress.Y AndAlso e.KeyCode = Keys.Escape Then
-                    step1 = 178
                     basehandled = False
-                    step1 = 179
                 End If
             End If
-            step1 = 180
             If cancelchange Then
                 ' has already been cancelled?
                 If (dataupdated AndAlso DataChanged = False) OrElse currentRow <> RowCount Then
-                    step1 = 181
                     clearsel = True
-                    step1 = 182
                 End If
             End If
-            step1 = 183
             ke.NewRowIndex = CurrentCellAddress.Y
-            step1 = 184
             ke.NewColIndex = CurrentCellAddress.X
-            step1 = 185
             m_SkipHackingCurrentCell = False
-            step1 = 186
             If handled Then
-                step1 = 187
                 rcc = New SGRowColChangeEventArgs(ke, GetBookmark(DBRowNum(ke.RowIndex)), GetBookmark(DBRowNum(ke.NewRowIndex)))
-                step1 = 188
                 rcc.AddNewMode = GetAddNewModeInternal(ke.NewRowIndex)
-                step1 = 189
                 RaiseEvent RowColChange(Me, rcc)
-                step1 = 190
             End If
-            step1 = 191
             If cancelchange Then
                 If clearsel Then
-                    step1 = 192
                     Return False 'This cancels event itself (inside)
                 End If
             End If
-            step1 = 194
             Return basehandled
         End If
-        step1 = 196
         ' RowColChange is raised before the cell actually moves. The target column is then taken
         ' from the handler's ColumnIndex. Unless the new row is AddNewPending, the target row is
         ' looked up again from Bookmark, so a handler can redirect the move to another record.
         If moveneeded Then
-            step1 = 197
             If handled Then
-                step1 = 198
                 rcc = New SGRowColChangeEventArgs(ke, GetBookmark(DBRowNum(ke.RowIndex)), GetBookmark(DBRowNum(ke.NewRowIndex)))
-                step1 = 199
                 rcc.AddNewMode = GetAddNewModeInternal(ke.NewRowIndex)
-                step1 = 200
                 RaiseEvent RowColChange(Me, rcc)
-                step1 = 201
                 ke.NewColIndex = rcc.ColumnIndex
-                step1 = 202
                 If rcc.AddNewMode <> SGridAddNewModeConstants.AddNewPending Then
                     If rcc.Bookmark IsNot Nothing OrElse ke.NewRowIndex <> NewRowIndex Then
-                        step1 = 203
                         ke.NewRowIndex = GridRowNum(GetRowNum(rcc.Bookmark))
-                        step1 = 204
                     End If
                 End If
-                step1 = 205
             End If
-            step1 = 206
             ' Both flags stop the overrides from raising BeforeRowColChange, RowColChange and
             ' BeforeColUpdate again for a move already validated and announced above. An
             ' out-of-range target leaves the cell unchanged, and exceptions from setting
             ' CurrentCell are dropped after the flags are cleared.
             m_SkipHackingCurrentCell = True
-            step1 = 207
             If ke.NewRowIndex >= 0 AndAlso ke.NewRowIndex < Me.RowCount AndAlso ke.NewColIndex >= 0 AndAlso ke.NewColIndex < Me.ColumnCount Then
-                step1 = 208
                 Try
-                    step1 = 209
                     m_SkipCellValidating = True
-                    step1 = 210
                     CurrentCell = Me.Item(ke.NewColIndex, ke.NewRowIndex)
-                    step1 = 211
                     m_SkipCellValidating = False
-                    step1 = 212
                 Catch ex
-                    step1 = 213
                     m_SkipCellValidating = False
-                    step1 = 214
                 End Try
-                step1 = 215
                 ScrollIntoView()
-                step1 = 216
             End If
-            step1 = 217
             m_SkipHackingCurrentCell = False
-            step1 = 218
             Return True
         End If
-        step1 = 220
         Return True
     End Function
 
@@ -1671,24 +1460,15 @@ Partial Public Class SGrid
     ''' dropped.
     ''' </summary>
     Protected Overrides Sub OnRowHeightInfoNeeded(ByVal e As System.Windows.Forms.DataGridViewRowHeightInfoNeededEventArgs)
-        Dim step1 As Integer = 1
         m_NeededRow = e.RowIndex
         MyBase.OnRowHeightInfoNeeded(e)
-        step1 = 2
         Try
-            step1 = 3
             If m_RowHeight > 0 AndAlso m_RowHeight <> e.Height Then
-                step1 = 4
                 e.Height = m_RowHeight
-                step1 = 5
             ElseIf m_RowHeight = 0 AndAlso m_FontRowHeight > 0 AndAlso m_FontRowHeight <> e.Height Then
-                step1 = 6
                 e.Height = m_FontRowHeight
-                step1 = 7
             End If
-            step1 = 8
         Catch ex As Exception
-            step1 = 9
         End Try
     End Sub
     Protected Overrides Sub OnNewRowNeeded(ByVal e As System.Windows.Forms.DataGridViewRowEventArgs)
@@ -2612,67 +2392,37 @@ Partial Public Class SGrid
     Public Sub ReBind()
         Dim dbrowcount As Integer
         Dim FetchDataArgs As SGFetchDataEventArgs
-        Dim step1 As Integer = 1
         m_Closed = False
-        step1 = 2
         Try
-            step1 = 3
             ' A failing CancelEdit is ignored so the rebind continues.
             CancelEdit()
-            step1 = 4
         Catch ex As Exception
-            step1 = 5
         End Try
-        step1 = 6
         If m_DataMode = SGridDataModeConstants.DataModeNormal Then
-            step1 = 7
             InitColumns()
-            step1 = 8
             m_Cache.Clear()
-            step1 = 9
             dbrowcount = GetDBRowCount()
-            step1 = 10
             If dbrowcount >= 0 Then
-                step1 = 11
                 Me.ApproxCount = dbrowcount
-                step1 = 12
             Else
-                step1 = 13
                 FetchDataArgs = New SGFetchDataEventArgs
-                step1 = 14
                 FetchDataArgs.Columns = m_Cache.Columns
-                step1 = 15
                 FetchDataArgs.FirstRow = 0
-                step1 = 16
                 FetchDataArgs.RowCount = m_Cache.PageLen
-                step1 = 17
                 FetchDataArgs.Data = Nothing
-                step1 = 18
                 RaiseEvent UnboundReadDataEx(Me, FetchDataArgs)
-                step1 = 19
             End If
-            step1 = 20
         Else
-            step1 = 21
             If m_Array IsNot Nothing Then
-                step1 = 22
                 Me.ApproxCount = m_Array(1)
-                step1 = 23
             End If
-            step1 = 24
         End If
-        step1 = 25
         m_SelBookmarks.Clear()
-        step1 = 26
         MyBase.Refresh()
-        step1 = 27
         ' An open editor is refocused and loaded with the new value.
         If EditingControl IsNot Nothing AndAlso EditingControl.Visible Then
-            step1 = 28
             EditingControl.Focus()
-            step1 = 29
             RefreshEdit()
-            step1 = 30
         End If
     End Sub
     Public Sub RefetchCol(Optional ByVal Col As Integer = -1)
@@ -2819,11 +2569,8 @@ Partial Public Class SGrid
         Static lockflag As Boolean
         Dim cve As DataGridViewCellValidatingEventArgs
         Dim rve As DataGridViewCellCancelEventArgs
-        Dim step1 As Integer = 1
         If IsCurrentCellDirty AndAlso EditingControl IsNot Nothing AndAlso Not lockflag Then
-            step1 = 2
             Try
-                step1 = 3
                 lockflag = True
                 With GetType(System.Windows.Forms.DataGridViewCellValidatingEventArgs)
                     Dim CVEACons As ConstructorInfo = .GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(Integer), GetType(Integer), GetType(Object)}, Nothing)
@@ -2833,67 +2580,37 @@ Partial Public Class SGrid
                     args(2) = CurrentCell.GetEditedFormattedValue(CurrentCellAddress.Y, DataGridViewDataErrorContexts.Commit)
                     cve = DirectCast(CVEACons.Invoke(args), DataGridViewCellValidatingEventArgs)
                 End With
-                step1 = 4
                 MyBase.OnCellValidating(cve)
-                step1 = 5
                 If cve.Cancel Then
-                    step1 = 6
                     CancelEdit()
-                    step1 = 7
                 Else
-                    step1 = 8
                     CommitEdit(DataGridViewDataErrorContexts.Commit)
-                    step1 = 9
                 End If
-                step1 = 10
                 MyBase.OnCellValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
-                step1 = 11
                 lockflag = False
-                step1 = 12
                 RefreshEditorStyle()
-                step1 = 13
             Catch ex As Exception
-                step1 = 14
                 lockflag = False
-                step1 = 15
             End Try
-            step1 = 16
         End If
-        step1 = 17
         If IsCurrentRowDirty AndAlso Not lockflag Then
-            step1 = 18
             Try
-                step1 = 19
                 lockflag = True
-                step1 = 20
                 rve = New DataGridViewCellCancelEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y)
-                step1 = 21
                 MyBase.OnRowValidating(rve)
-                step1 = 22
                 If rve.Cancel Then
-                    step1 = 23
                     lockflag = False
-                    step1 = 24
                     Return False
                 End If
-                step1 = 26
                 Me.OnRowValidated(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
-                step1 = 27
                 lockflag = False
-                step1 = 28
                 ' Pending messages are processed before the editor is reloaded.
                 Application.DoEvents()
-                step1 = 29
                 RefreshEdit()
-                step1 = 30
             Catch ex As Exception
-                step1 = 31
                 lockflag = False
-                step1 = 32
             End Try
-            step1 = 33
         End If
-        step1 = 34
         Return True
     End Function
     Public ReadOnly Property HDRSelectedColor() As Color
@@ -2988,12 +2705,9 @@ Partial Public Class SGrid
     Public Function ScrollIntoView() As Boolean
         Dim mi As MethodInfo
         Dim res As Boolean
-        Dim step1 As Integer = 1
         Try
-            step1 = 2
             If Not (RowCount > 0 AndAlso CurrentCellAddress.X >= 0 AndAlso CurrentCellAddress.Y >= 0) Then Return False
             mi = Me.GetType().BaseType.GetMethod("ScrollIntoView", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.InvokeMethod)
-            step1 = 3
             If mi IsNot Nothing Then
                 res = CBool(mi.Invoke(Me, New Object() {CurrentCellAddress.X, CurrentCellAddress.Y, False}))
             Else
@@ -3003,16 +2717,11 @@ Partial Public Class SGrid
                 If CurrentCellAddress.Y < first OrElse CurrentCellAddress.Y >= first + DisplayedRowCount(False) Then FirstDisplayedScrollingRowIndex = CurrentCellAddress.Y
                 res = True
             End If
-            step1 = 4
             If res Then
-                step1 = 5
                 res = EnsureColumnFullyDisplayed(CurrentCellAddress.X)
-                step1 = 6
             End If
-            step1 = 7
             Return res
         Catch ex As Exception
-            step1 = 9
             Return False
         End Try
     End Function
@@ -3385,23 +3094,14 @@ Partial Public Class SGrid
 
     Private Sub SGrid_CellToolTipTextNeeded(sender As Object, e As DataGridViewCellToolTipTextNeededEventArgs) Handles Me.CellToolTipTextNeeded
         Dim a As SGCellToolTipTextNeededEventArgs
-        Dim step1 As Integer = 1
         If ShowCellToolTips = False Then Return
-        step1 = 2
         If e.RowIndex = NewRowIndex Then Return
-        step1 = 3
         If e.RowIndex < 0 Then Return
-        step1 = 4
         Try
-            step1 = 5
             a = New SGCellToolTipTextNeededEventArgs(e, GetBookmark(DBRowNum(e.RowIndex)))
-            step1 = 6
             RaiseEvent FetchCellTips(Me, a)
-            step1 = 7
             e.ToolTipText = a.ToolTipText
-            step1 = 8
         Catch ex As Exception
-            step1 = 9
         End Try
     End Sub
 
@@ -3735,13 +3435,9 @@ Partial Public Class SGrid
     ''' The changed row is repainted; errors from invalid rows are ignored.
     ''' </summary>
     Private Sub m_SelBookmarks_ItemsChanged(sender As Object, e As SGSelectionEventArgs) Handles m_SelBookmarks.ItemsChanged
-        Dim step1 As Integer = 1
         Try
-            step1 = 2
             InvalidateRow(GridRowNum(e.RowIndex))
-            step1 = 3
         Catch ex As Exception
-            step1 = 4
         End Try
     End Sub
     Protected Overrides Sub OnScroll(e As ScrollEventArgs)
@@ -3807,38 +3503,23 @@ Partial Public Class SGrid
     ''' One tool tip per cell; empty text removes all tips, and so does an exception from a handler.
     ''' </summary>
     Private Sub SGrid_CellMouseEnter(sender As Object, e As DataGridViewCellEventArgs) Handles Me.CellMouseEnter
-        Dim stage As Integer = 1
         Dim a As SGCellToolTipTextNeededEventArgs
         m_MouseCellAddress.X = e.ColumnIndex
-        stage = 2
         m_MouseCellAddress.Y = e.RowIndex
-        stage = 3
         If e.RowIndex = NewRowIndex Then Return
-        stage = 4
         If e.RowIndex < 0 Then Return
-        stage = 5
         Try
-            stage = 6
             a = New SGCellToolTipTextNeededEventArgs(e, GetBookmark(DBRowNum(e.RowIndex)))
-            stage = 7
             RaiseEvent FetchCellTips(Me, a)
-            stage = 8
             If a.ToolTipText <> "" Then
-                stage = 9
                 GridToolTip.SetToolTip(Me, a.ToolTipText)
-                stage = 10
             Else
-                stage = 11
                 ' Mono's RemoveAll leaves a tip that is showing on screen.
                 If s_OnMono Then GridToolTip.Hide(Me)
                 GridToolTip.RemoveAll()
-                stage = 12
             End If
-            stage = 13
         Catch ex As Exception
-            stage = 14
             GridToolTip.RemoveAll()
-            stage = 15
         End Try
     End Sub
     Private Sub SGrid_CellMouseLeave(sender As Object, e As DataGridViewCellEventArgs) Handles Me.CellMouseLeave
@@ -3892,13 +3573,9 @@ Partial Public Class SGrid
         m_CtlPaintRequired = True
     End Sub
     Private Sub m_Editor_DoubleClick(sender As Object, e As EventArgs) Handles m_Editor.DoubleClick
-        Dim stage As Integer = 1
         Try
-            stage = 2
             OnCellDoubleClick(New DataGridViewCellEventArgs(CurrentCellAddress.X, CurrentCellAddress.Y))
-            stage = 3
         Catch ex As Exception
-            stage = 4
         End Try
 
     End Sub
