@@ -167,7 +167,7 @@ Public Class SGridEditorTextBox
 		If hl <> Nothing Then
 			m_DefaultInternalMargins.Left = hl And &HFFFF
 			' The high word is the right margin. For example, &H50003 gives Left 3 and Right 5.
-			m_DefaultInternalMargins.Right = CType((hl And &HFFFF0000), Integer) \ 65536
+			m_DefaultInternalMargins.Right = (hl And &HFFFF0000) \ 65536
 		End If
 		' Our own margins are applied again because the font change replaced them.
 		SendMessage(Handle, EM_SETMARGINS, (EC_LEFTMARGIN Or EC_RIGHTMARGIN), m_InternalMargins.LParam)

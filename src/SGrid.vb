@@ -463,7 +463,6 @@ Partial Public Class SGrid
     ''' </summary>
     Private Function InitColumns() As Boolean
         ' inicialization of columns
-        Dim I As Integer
         Dim newindex As Integer
         Dim c As DataGridViewColumn
         Dim colnames As List(Of String)
@@ -595,14 +594,12 @@ Partial Public Class SGrid
     Private m_DialogKey As Keys
     ' This is needed to prevent Alt-Back from cancelling dropdown list (MS problem)
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-        Dim b As Boolean
         ' This exact combination is reported as handled, so the base grid never sees it.
         ' SGrid_PreviewKeyDown marks the same combination as an input key.
         If keyData = ([Keys].Back Or [Keys].Alt Or [Keys].LButton Or [Keys].MButton) Then Return True
         ' Mono hands Alt+Down to ProcessCmdKey only, never to ProcessDialogKey or ProcessKeyPreview.
         If s_OnMono AndAlso keyData = (Keys.Alt Or Keys.Down) AndAlso EditorWantsKey(keyData) Then Return True
-        b = MyBase.ProcessCmdKey(msg, keyData)
-        Return b
+        Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
     Private m_LastNewRowNeeded As Integer
@@ -792,7 +789,6 @@ Partial Public Class SGrid
         Dim cancelchange As Boolean
         Dim handled As Boolean
         Dim basehandled As Boolean
-        Dim moveafterstandardprocessing As Boolean
         Dim currentRow As Integer
         Dim selremove As Boolean
         Dim selinclude As Boolean
@@ -831,7 +827,6 @@ Partial Public Class SGrid
             Return MyBase.ProcessDataGridViewKey(e)
         End If
         moveneeded = False
-        moveafterstandardprocessing = False
         Select Case e.KeyCode ' here it is guaranteed that no Alt combination is included
             Case Keys.Tab  ' cannot verify if action is really allowed (no preceding BeforeColUpdate or BeforeDelete)
                 ' Tab clears any bookmark selection before moving. With StandardTab set, handled
@@ -845,7 +840,6 @@ Partial Public Class SGrid
                 If StandardTab = False Then
                     moveneeded = PreProcessTabEnterKey(ke)
                     handled = True
-                    moveafterstandardprocessing = True
                 End If
             Case Keys.Up
                 ' Shift+Up grows or shrinks the bookmark selection by one row; currentRow is the
@@ -881,7 +875,6 @@ Partial Public Class SGrid
                         If selcount Then
                             moveneeded = PreProcessUpKey(ke)
                             handled = True
-                            moveafterstandardprocessing = True
                         Else
                             Return True
 
@@ -890,7 +883,6 @@ Partial Public Class SGrid
                 Else
                     moveneeded = PreProcessUpKey(ke)
                     handled = True
-                    moveafterstandardprocessing = True
                 End If
             Case Keys.Down
                 ' Mirror of Shift+Up. selcount also needs a data row below. Example: with
@@ -922,7 +914,6 @@ Partial Public Class SGrid
                         If selcount Then
                             moveneeded = PreProcessDownKey(ke)
                             handled = True
-                            moveafterstandardprocessing = True
                         Else
                             Return True
                         End If
@@ -930,18 +921,15 @@ Partial Public Class SGrid
                 Else
                     moveneeded = PreProcessDownKey(ke)
                     handled = True
-                    moveafterstandardprocessing = True
                 End If
             ' Both Page helpers return False, so paging is done by the base grid on the no-move
             ' path. RowColChange is still raised there because handled is True.
             Case Keys.PageDown
                 moveneeded = PreProcessNextKey(ke)
                 handled = True
-                moveafterstandardprocessing = True
             Case Keys.PageUp
                 moveneeded = PreProcessPriorKey(ke)
                 handled = True
-                moveafterstandardprocessing = True
             Case Keys.Left
                 moveneeded = PreProcessLeftKey(ke)
                 ' When the first cell has no previous cell, True is returned and the key is
@@ -950,7 +938,6 @@ Partial Public Class SGrid
                     Return True
                 End If
                 handled = True
-                moveafterstandardprocessing = True
             Case Keys.Right
                 moveneeded = PreProcessRightKey(ke)
                 ' When the last cell has no next cell, True is returned and the key is swallowed.
@@ -958,18 +945,15 @@ Partial Public Class SGrid
                     Return True
                 End If
                 handled = True
-                moveafterstandardprocessing = True
             ' F2 and the cases below with no body reach the base grid with handled False, so no
             ' BeforeRowColChange or RowColChange is raised from here for them.
             Case Keys.F2
             Case Keys.Home
                 moveneeded = PreProcessHomeKey(ke)
                 handled = True
-                moveafterstandardprocessing = True
             Case Keys.End
                 moveneeded = PreProcessEndKey(ke)
                 handled = True
-                moveafterstandardprocessing = True
             ' Enter always moves like Tab, whatever StandardTab is, after clearing the bookmark
             ' selection.
             Case Keys.Enter  'process this as Tab
@@ -984,9 +968,7 @@ Partial Public Class SGrid
                     m_Editor.ForceDropDownClose(True)
                 End If
                 handled = True
-                moveafterstandardprocessing = True
             Case Keys.Delete ' pass to Editor
-                moveafterstandardprocessing = True
             Case Keys.Escape
                 ' The first Escape only clears a bookmark selection on an unchanged row. Otherwise
                 ' the key goes to the base grid as a cancel, and its effect is checked afterwards.
@@ -997,7 +979,6 @@ Partial Public Class SGrid
                     Return True
                 Else
                     cancelchange = True
-                    moveafterstandardprocessing = True
                 End If
             Case Keys.NumPad0 ' pass to Editor
             Case Keys.A ' pass to Editor
@@ -1019,7 +1000,6 @@ Partial Public Class SGrid
                         RaiseEvent SelChange(Me, EventArgs.Empty)
                         moveneeded = PreProcessDownKey(ke)
                         handled = True
-                        moveafterstandardprocessing = True
                     End If
                 Else
                     ' if in filterbar, let Me.Editor handle insert/delete keys for clipboard operations
@@ -1684,7 +1664,7 @@ Partial Public Class SGrid
             If gc IsNot Nothing Then
                 If gc.Visible And gc.AllowFocus Then Return idx
             Else
-                col = CType(Me.Columns(idx), DataGridViewColumn)
+                col = Me.Columns(idx)
                 If col.Visible Then Return idx
             End If
         Next
@@ -1703,7 +1683,7 @@ Partial Public Class SGrid
             If gc IsNot Nothing Then
                 If gc.Visible And gc.AllowFocus Then Return idx
             Else
-                col = CType(Me.Columns(idx), DataGridViewColumn)
+                col = Me.Columns(idx)
                 If col.Visible Then Return idx
             End If
         Next
@@ -2352,10 +2332,7 @@ Partial Public Class SGrid
         If CurrentCellAddress.Y > 0 Then Me.CurrentCell = Me.Item(CurrentCellAddress.X, CurrentCellAddress.Y - 1)
     End Sub
     Public Function PointAt(ByVal X As Integer, ByVal Y As Integer) As DataGridViewHitTestType
-        Dim DR As DataGridViewHitTestType
-        DR = DataGridViewHitTestType.None
-        DR = Me.HitTest(X, Y).Type
-        Return DR
+        Return Me.HitTest(X, Y).Type
     End Function
     ''' <summary>
     ''' PostEvent is raised later through BeginInvoke. With AfterPaint, a message arriving while a
@@ -2661,7 +2638,7 @@ Partial Public Class SGrid
             m_AddNewVirtual = False
             m_Cache.Clear()
             Me.InvalidateRow(CurrentCellAddress.Y)
-            Dim res As Boolean = RefreshEdit()
+            RefreshEdit()
             Return True
         End If
         Return False
@@ -3154,7 +3131,7 @@ Partial Public Class SGrid
             If e.RowIndex = FiBarRowNum() Then
                 stylecolumn = Me(e.ColumnIndex)
                 If stylecolumn IsNot Nothing Then
-                    e.Value = CObj(stylecolumn.FilterText)
+                    e.Value = stylecolumn.FilterText
                     Return
                 End If
             End If
@@ -3163,7 +3140,7 @@ Partial Public Class SGrid
             If e.RowIndex = ToBarRowNum() Then
                 stylecolumn = Me(e.ColumnIndex)
                 If stylecolumn IsNot Nothing Then
-                    e.Value = CObj(stylecolumn.FooterText)
+                    e.Value = stylecolumn.FooterText
                     Return
                 End If
             End If

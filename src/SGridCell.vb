@@ -296,7 +296,7 @@ Public Class SGridCell : Inherits DataGridViewTextBoxCell
                 m_Editor.Text = value
             Else
                 ' With no editor attached, the text is stored directly as the cell Value.
-                Me.Value = CType(value, Object)
+                Me.Value = value
             End If
         End Set
     End Property

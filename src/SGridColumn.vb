@@ -550,7 +550,6 @@ Public Class SGridColumn : Inherits DataGridViewColumn
 
     Private Sub m_Style_AttributeChanged(ByVal sender As Object, ByVal e As StyleChangeEventArgs) Handles m_Style.AttributeChanged
         Dim fst As FontStyle
-        Dim clr As Color
 
         ' The current font styles are captured first, so a change to one flag keeps the others. A
         ' font attribute starts from the font the column shows when it has none of its own yet.

@@ -630,7 +630,7 @@ Partial Public Class SGridEditor
                 'Gestione degli eventi mouse wheel nel controllo
                 If ddControl.Visible Then
                     m.Result = SendMessage(ddControl.Handle, m.Msg, m.WParam, m.LParam)
-                    m.Result = CType(0, IntPtr)
+                    m.Result = IntPtr.Zero
                     Return
                 ElseIf seTree.Visible Then
                     m.Result = SendMessage(seTree.Handle, m.Msg, m.WParam, m.LParam)
@@ -1107,22 +1107,13 @@ Partial Public Class SGridEditor
     Private Sub txTxt_KeyPress(sender As Object, e As KeyPressEventArgs) Handles txTxt.KeyPress
 
         Dim a_CanEdit As Boolean
-        Dim a_ColumnIndex As Integer
-        Dim a_RowIndex As Integer
 
         a_CanEdit = False
-        a_ColumnIndex = 0
-        a_RowIndex = 0
 
         ' The grid sees the key first. Clearing KeyChar to NullChar also swallows it.
         RaiseEvent TX_KeyPress(Me, e)
         If e.KeyChar = ControlChars.NullChar Then e.Handled = True
         If e.Handled Then Exit Sub ' traps for the ESC key
-
-        If Not IsNothing(m_DGVControl) Then
-            a_RowIndex = m_DGVControl.CurrentCellAddress.Y
-            a_ColumnIndex = m_DGVControl.CurrentCellAddress.X
-        End If
 
         If Not m_LockedExternally Then
             If m_BeforeColEditRaised Then
@@ -1586,7 +1577,6 @@ Partial Public Class SGridEditor
         ' the row text into the cell. If the text is unchanged, the change notification is still
         ' sent.
         If Not m_IgnoreDDCellEnter Then
-            Dim a_Ignore As Boolean = m_IgnoreTxtChange
             ' impostao il testo
             Dim tv As String = System.Convert.ToString(ddControl.Item(e.ColumnIndex, e.RowIndex).Value)
             If tv = txTxt.Text Then
@@ -1633,9 +1623,6 @@ Partial Public Class SGridEditor
     End Sub
 
     Private Sub HideSETree()
-        Dim a_ColumnIndex As Integer = 0
-        Dim a_RowIndex As Integer = 0
-
         If Not seTree.Visible Then Exit Sub
 
         seTree.Capture = False
